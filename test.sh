@@ -1,0 +1,7 @@
+#!/usr/bin/env bash
+# Builds the solution, then runs every test under Xvfb inside a private network namespace
+# (loopback only), so the VitalsBridge broadcasts never leave this machine.
+set -e
+cd "$(dirname "$0")"
+dotnet build VitalsBridge.sln
+exec unshare -n bash -c 'ip link set lo up && xvfb-run -a dotnet test VitalsBridge.sln --no-build'
