@@ -6,7 +6,7 @@ using System.Configuration;
 using SimMan3GVitalsBridge.Common;
 using SimMan3GVitalsBridge.Properties;
 
-using Laerdal.SimulatorAPI;
+using LaerdalSimulatorAPI;
 
 namespace SimMan3GVitalsBridge
 {

@@ -1,7 +1,6 @@
 using System;
 using System.Net;
 using System.IO.Ports;
-using VitalsBridgeNetworkConfig;
 
 namespace SimMan3GVitalsBridge.Common
 {
