@@ -17,16 +17,16 @@ namespace SimMan3GVitalsBridge
         protected int calTrackBarValue;
         protected bool successfulCalibration = false;
 
-        protected TrackBar calTrackBar;
+        protected internal TrackBar calTrackBar;
         protected Timer calTimer;
         protected Label unitsLbl;
         protected Label units2Lbl;
         protected Label tgtDescLbl;
-        protected Label tgtValLbl;
+        protected internal Label tgtValLbl;
         protected Label totCalPtsLbl;
         protected Label calPtNumLbl;
         protected Label tbValLbl;
-        protected Button submitBtn;
+        protected internal Button submitBtn;
 
         public event EventHandler CalibrationCompletedEvent;
 

@@ -216,10 +216,13 @@ namespace LaerdalSimulatorAPI
             if (!File.Exists(valuesPath) || File.GetLastWriteTimeUtc(valuesPath) == valuesWritten)
                 return false;
             valuesWritten = File.GetLastWriteTimeUtc(valuesPath);
-            values = File.ReadAllLines(valuesPath)
-                .Select(line => line.Split(new[] { '=' }, 2))
-                .Where(pair => pair.Length == 2)
-                .ToDictionary(pair => pair[0].Trim(), pair => pair[1].Trim());
+            values = new Dictionary<string, string>();
+            foreach (string[] pair in File.ReadAllLines(valuesPath).Select(line => line.Split(new[] { '=' }, 2)))
+            {
+                // A later line for the same name wins.
+                if (pair.Length == 2)
+                    values[pair[0].Trim()] = pair[1].Trim();
+            }
             return true;
         }
 

@@ -71,6 +71,7 @@ public class VitalsBridgeConnectionTests
             for (int i = 0; i < 25 && !comm.dataHasBeenReceived; i++) { }
             Assert.Equal("[ver]2.2.17@", comm.dataReceived);
             comm.Close();
+            for (int i = 0; i < 50 && !device.Received.Contains("[VER]"); i++) Thread.Sleep(20);
             Assert.Contains("[VER]", device.Received);
         }
     }
