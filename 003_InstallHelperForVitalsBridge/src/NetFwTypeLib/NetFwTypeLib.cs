@@ -51,6 +51,17 @@ namespace NetFwTypeLib
     }
 
     /// <summary>
+    /// The base of INetFwRule2 and the type that INetFwRules.Add takes; no member of its own is called.
+    /// </summary>
+    [TypeIdentifier("AF230D27-BABA-4E42-ACED-F524F22CFCE2", "NetFwTypeLib.INetFwRule")]
+    [Guid("AF230D27-BABA-4E42-ACED-F524F22CFCE2")]
+    [ComImport]
+    [CompilerGenerated]
+    public interface INetFwRule
+    {
+    }
+
+    /// <summary>
     /// Remove takes a rule name, and Add takes any INetFwRule.
     /// </summary>
     [TypeIdentifier("9C4C6277-5027-441E-AFAE-CA1F542DA009", "NetFwTypeLib.INetFwRules")]
