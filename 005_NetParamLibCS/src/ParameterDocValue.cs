@@ -220,19 +220,7 @@ namespace NetParamLibCS
                     if (localValue != null && (!localValue.Equals(value) || !localValue.Equals(valueToSend)))
                     {
                         valueToSend = value;
-                        string stream = this.Serialize();
-                        if (stream.Length == 0)
-                        {
-                            return;
-                        }
-                        if (this.mSetParamCall != null && this.mSetParamCall.GetInvocationList().Length > 0)
-                        {
-                            this.mSetParamCall(this.mVariantData.mHostName, this.mVariantData.mParameterName, this.mVariantData.mParameterType, stream);
-                        }
-                        else
-                        {
-                            SetValue(stream);
-                        }
+                        SendSerialized();
                     }
                 }
             }

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Threading;
 using SimMan3GVitalsBridge;
@@ -14,6 +15,18 @@ using SimMan3GVitalsBridge.Properties;
 /// </summary>
 static class Bench
 {
+    /// <summary>
+    /// What the tests made stays reachable to the end of the run: a VitalsBridgeDevice's finalizer
+    /// disables the device, and a SimMan3GController's stops the polling timer all of them share.
+    /// </summary>
+    private static readonly List<object> made = new List<object>();
+
+    public static T Keep<T>(T made)
+    {
+        lock (Bench.made) Bench.made.Add(made);
+        return made;
+    }
+
     public static string Prepare(params string[] manikinValues)
     {
         string dir = Path.Combine(Path.GetTempPath(), "vitalsbridge-tests", Guid.NewGuid().ToString("N"));
@@ -63,7 +76,7 @@ static class Bench
     /// <summary>Drives the controller as SimMan3GController's 80 ms timer does, until the device is started.</summary>
     public static VitalsBridgeController StartedController(out long elapsedMsec)
     {
-        VitalsBridgeController controller = VitalsBridgeController.Instantiate();
+        VitalsBridgeController controller = Keep(VitalsBridgeController.Instantiate());
         long elapsed = 0;
         WaitFor(() => { controller.timeIncrementMsec = 80; elapsed += 80; return controller.getDeviceState(DeviceType.VitalsBridge) == DeviceState.Started; });
         elapsedMsec = elapsed;

@@ -14,15 +14,16 @@ public class BridgingTests
         using (var device = new DeviceStandIn())
         {
             ManikinConnectionController manikin = Bench.ConnectManikin();
-            VitalsBridgeController controller = VitalsBridgeController.Instantiate();
-            SimMan3GController simMan3G = SimMan3GController.Instantiate(controller, manikin.connection);
+            VitalsBridgeController controller = Bench.Keep(VitalsBridgeController.Instantiate());
+            SimMan3GController simMan3G = Bench.Keep(SimMan3GController.Instantiate(controller, manikin.connection));
             try
             {
                 // SpO2 98 through the default curve (ratio = 400 - 3.6 SpO2) is 47; T1 is corrected by
                 // the default temperature curve, set equal to measured.
                 string[] expected = { "[ENABLE]", "[HR]72", "[RR]14", "[SPO2]47", "[SBP]120", "[DBP]80", "[MBP]93",
                     "[T1]36.5", "[T2]37", "[PAP_DIA]10", "[ECG]", "[ABP]", "[PAP]", "[CVP]", "[CO2]" };
-                Assert.True(Bench.WaitFor(() => expected.All(device.Received.Contains)), device.Received);
+                // The values go out with the first resends, a few seconds of polling in.
+                Assert.True(Bench.WaitFor(() => expected.All(device.Received.Contains), 30000), device.Received);
                 Assert.Equal(DeviceState.Started, controller.getDeviceState(DeviceType.VitalsBridge));
 
                 Bench.SetManikinValue("heartRate", "88");
@@ -210,7 +211,7 @@ public class CalibrationRefusalTests
     {
         Bench.Prepare();
         // No VitalsBridge answers, so the device never starts.
-        VitalsBridgeController controller = VitalsBridgeController.Instantiate();
+        VitalsBridgeController controller = Bench.Keep(VitalsBridgeController.Instantiate());
         using (var screens = new ScreenDriver())
         {
             var form = new TemperatureCalForm(controller, "Refused", 37, 37);

@@ -53,7 +53,7 @@ public class MainFormTests : IDisposable
     {
         folder = Bench.Prepare();
         device = new DeviceStandIn();
-        form = new MainForm(Bench.ConnectManikin().connection);
+        form = Bench.Keep(new MainForm(Bench.ConnectManikin().connection));
         form.Show();
         Assert.True(Bench.WaitFor(() => status.Contains("Started")), status);
     }
