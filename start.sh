@@ -12,7 +12,7 @@ case "$1" in
 esac
 dotnet build -v q stubs/VitalsBridgeSim/VitalsBridgeSim.csproj
 dotnet build -v q "$proj"
-export SIM="$PWD/stubs/VitalsBridgeSim/bin/Debug/net48/VitalsBridgeSim.exe" EXE="$exe" MONO_IOMAP=all
+export SIM="$PWD/stubs/VitalsBridgeSim/bin/Debug/net48/VitalsBridgeSim.exe" EXE="$exe"
 cd "$(dirname "$proj")/bin/Debug/net48"
 exec unshare -n bash -c '
   ip link set lo up
