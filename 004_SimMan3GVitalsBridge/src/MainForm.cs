@@ -140,6 +140,7 @@ namespace SimMan3GVitalsBridge
                 // No calibrations were loaded: the VitalsBridge did not answer when it was created.
             }
             newCalNameTB.Enabled = false;
+            removeCalBtn.Enabled = true;
             calNameCB.SelectedIndexChanged += calNameCB_SelectedIndexChanged;
         }
 
@@ -147,6 +148,8 @@ namespace SimMan3GVitalsBridge
         {
             string name = (string)calNameCB.SelectedItem;
             newCalNameTB.Enabled = name == NewCalibration;
+            // "(New Calibration)" stands for a name still to be typed: there is nothing to remove.
+            removeCalBtn.Enabled = !newCalNameTB.Enabled;
             if (!newCalNameTB.Enabled)
             {
                 controller.selectedCal = name;
