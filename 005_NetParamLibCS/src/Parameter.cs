@@ -80,26 +80,6 @@ namespace NetParamLibCS
         }
 
         /// <summary>
-        /// Hands the serialized value to the SetParamCall, or, with none, reads it back at once.
-        /// </summary>
-        protected void SendSerialized()
-        {
-            string stream = this.Serialize();
-            if (stream.Length == 0)
-            {
-                return;
-            }
-            if (this.mSetParamCall != null && this.mSetParamCall.GetInvocationList().Length > 0)
-            {
-                this.mSetParamCall(this.mVariantData.mHostName, this.mVariantData.mParameterName, this.mVariantData.mParameterType, stream);
-            }
-            else
-            {
-                SetValue(stream);
-            }
-        }
-
-        /// <summary>
         /// Reads a serialized value as a full set; 1 when it was read, 0 when not.
         /// </summary>
         public virtual int SetValue(String aValue)

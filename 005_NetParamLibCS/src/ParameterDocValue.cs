@@ -220,7 +220,19 @@ namespace NetParamLibCS
                     if (localValue != null && (!localValue.Equals(value) || !localValue.Equals(valueToSend)))
                     {
                         valueToSend = value;
-                        SendSerialized();
+                        string stream = this.Serialize();
+                        if (stream.Length == 0)
+                        {
+                            return;
+                        }
+                        if (this.mSetParamCall != null && this.mSetParamCall.GetInvocationList().Length > 0)
+                        {
+                            this.mSetParamCall(this.mVariantData.mHostName, this.mVariantData.mParameterName, this.mVariantData.mParameterType, stream);
+                        }
+                        else
+                        {
+                            SetValue(stream);
+                        }
                     }
                 }
             }

@@ -83,7 +83,19 @@ namespace NetParamLibCS
                     if (!Equals(this.mValue, value) || !Equals(this.mValueToSend, value))
                     {
                         this.mValueToSend = value;
-                        SendSerialized();
+                        string stream = this.Serialize();
+                        if (stream.Length == 0)
+                        {
+                            return;
+                        }
+                        if (this.mSetParamCall != null && this.mSetParamCall.GetInvocationList().Length > 0)
+                        {
+                            this.mSetParamCall(this.mVariantData.mHostName, this.mVariantData.mParameterName, this.mVariantData.mParameterType, stream);
+                        }
+                        else
+                        {
+                            SetValue(stream);
+                        }
                     }
                 }
             }

@@ -117,7 +117,19 @@ namespace NetParamLibCS
                     if (this.mEnum != value || this.mEnumToSend != value)
                     {
                         this.mEnumToSend = value;
-                        SendSerialized();
+                        string stream = this.Serialize();
+                        if (stream.Length == 0)
+                        {
+                            return;
+                        }
+                        if (this.mSetParamCall != null && this.mSetParamCall.GetInvocationList().Length > 0)
+                        {
+                            this.mSetParamCall(this.mVariantData.mHostName, this.mVariantData.mParameterName, this.mVariantData.mParameterType, stream);
+                        }
+                        else
+                        {
+                            SetValue(stream);
+                        }
                     }
                 }
             }

@@ -44,9 +44,21 @@ namespace NetParamLibCS
                     if (localValue == null || !localValue.Equals(value) || !localValue.Equals(valueToSend))
                     {
                         valueToSend = value;
+                        string stream = this.Serialize();
+                        if (stream.Length == 0)
+                        {
+                            return;
+                        }
                         // With no send delegate attached, the serialized text is applied locally,
                         // so a setting with no remote side still updates and notifies.
-                        SendSerialized();
+                        if (this.mSetParamCall != null && this.mSetParamCall.GetInvocationList().Length > 0)
+                        {
+                            this.mSetParamCall(this.mVariantData.mHostName, this.mVariantData.mParameterName, this.mVariantData.mParameterType, stream);
+                        }
+                        else
+                        {
+                            SetValue(stream);
+                        }
                     }
                 }
             }
