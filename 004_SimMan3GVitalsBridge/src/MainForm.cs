@@ -140,6 +140,7 @@ namespace SimMan3GVitalsBridge
                 // No calibrations were loaded: the VitalsBridge did not answer when it was created.
             }
             newCalNameTB.Enabled = false;
+            newCalNameTB.Clear();
             removeCalBtn.Enabled = true;
             calNameCB.SelectedIndexChanged += calNameCB_SelectedIndexChanged;
         }

@@ -136,6 +136,8 @@ namespace SimMan3GVitalsBridge
 
             if (null != serverURI)
             {
+                if (null == manikinInstance)
+                    instantiate();
                 if (!manikinInstance.Connect(serverURI, ConnectionLost))
                 {
                     isConnected = false;

@@ -179,6 +179,7 @@ namespace SimMan3GVitalsBridge
                     deviceState = DeviceState.Initializing;
                 }
 
+                disableRequested = false;
                 string cmdStr = "[ENABLE]@";
                 vbComm.Send(cmdStr);
                 // store the command so that we can check the response from the VitalsBridge

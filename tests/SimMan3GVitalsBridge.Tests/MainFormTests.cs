@@ -71,11 +71,14 @@ public class MainFormTests : IDisposable
     private ComboBox calNames { get { return control<ComboBox>(c => !c.Items.Contains("Temperature")); } }
     private void click(string text) { control<Button>(b => b.Text == text).PerformClick(); }
 
-    /// <summary>The value of the newest message with this prefix the device received after from.</summary>
+    /// <summary>
+    /// The value of the newest message with this prefix the device received after from; a wave's
+    /// samples ("[CO2]0.18,0.18") that were on their way are not a value.
+    /// </summary>
     private double nextReceived(string prefix, int from)
     {
         string line = null;
-        Assert.True(Bench.WaitFor(() => (line = device.Received.Substring(from).Split('\n').LastOrDefault(l => l.StartsWith(prefix))) != null), prefix);
+        Assert.True(Bench.WaitFor(() => (line = device.Received.Substring(from).Split('\n').LastOrDefault(l => l.StartsWith(prefix) && !l.Contains(","))) != null), prefix);
         return double.Parse(line.Substring(prefix.Length), CultureInfo.InvariantCulture);
     }
 
@@ -83,8 +86,9 @@ public class MainFormTests : IDisposable
     public void ShowsBothDevicesSwitchesWavesAndSavesSettingsOnClose()
     {
         TextBox log = control<TextBox>(t => t.Multiline);
-        Assert.True(Bench.WaitFor(() => log.Text.Contains("VitalsBridge communication started") && status.Contains("Battery: 45%")), status);
-        Assert.Contains("ECG: Compatible", status);
+        // The firmware version, and with it the ECG line, comes after the battery reply.
+        Assert.True(Bench.WaitFor(() => log.Text.Contains("VitalsBridge communication started") && status.Contains("Battery: 45%")
+            && status.Contains("ECG: Compatible")), status);
         Assert.Contains(": connected", labelText("SimMan 3G"));
         Assert.True(Bench.WaitFor(() => labelText("HR").StartsWith("HR 72   SpO2 98%")));
 
@@ -99,6 +103,33 @@ public class MainFormTests : IDisposable
         form.Close();
         Assert.True(Bench.WaitFor(() => device.Received.Contains("[DISABLE]")));
         Assert.Equal(chosen, new Settings().VBConnInfoComPort);
+    }
+
+    /// <summary>Waits until the device received this message after from.</summary>
+    private bool receivedSince(string message, int from) { return Bench.WaitFor(() => device.Received.Substring(from).Contains(message)); }
+
+    [Fact]
+    public void ReconnectingTheManikinKeepsTheBridgingRunning()
+    {
+        using (var driver = new ScreenDriver())
+        {
+            click("Reconnect manikin");
+            Assert.Empty(driver.MessageBoxes);
+        }
+        int mark = device.Received.Length;
+        Bench.SetManikinValue("heartRate", "95");
+        Assert.True(receivedSince("[HR]95", mark));
+    }
+
+    [Fact]
+    public void RestartingTheVitalsBridgeStartsItAgain()
+    {
+        int mark = device.Received.Length;
+        click("Restart VitalsBridge");
+        Assert.True(receivedSince("[ENABLE]", mark));
+        Assert.True(Bench.WaitFor(() => status.Contains("Started")), status);
+        Bench.SetManikinValue("heartRate", "95");
+        Assert.True(receivedSince("[HR]95", mark), device.Received.Substring(mark));
     }
 
     [Fact]
@@ -138,6 +169,7 @@ public class MainFormTests : IDisposable
             click("Calibrate");
         }
         Assert.Equal("Probe 2", calNames.SelectedItem);
+        Assert.Equal("", control<TextBox>(t => !t.Multiline).Text);
         int mark = device.Received.Length;
         Bench.SetManikinValue("peripheralTemperature", "36.6");
         Assert.InRange(nextReceived("[T1]", mark), 35.4, 35.8);

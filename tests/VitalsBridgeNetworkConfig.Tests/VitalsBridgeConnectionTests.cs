@@ -1,6 +1,9 @@
 using System.Net;
 using System.Threading;
+using System.Windows.Forms;
 using SimMan3GVitalsBridge.Common;
+using VitalsBridgeNetworkConfig;
+using VitalsBridgeNetworkConfig.Properties;
 using Xunit;
 
 // Every test here binds UDP port 14996: they must not run side by side.
@@ -39,6 +42,22 @@ public class VitalsBridgeConnectionTests
             Assert.Equal("VB1", info.serverName);
             Assert.Equal(IPAddress.Parse("127.0.0.2"), info.ipAddress);
             Assert.Equal(VitalsBridgeCommType.Eth, info.commSource);
+        }
+    }
+
+    [Fact]
+    public void TheDialogListsTheDeviceAndConnectSavesTheChoice()
+    {
+        Settings.Default.Reset();
+        using (new DeviceStandIn())
+        {
+            var controller = new VBConnectionController();
+            Assert.Equal(DialogResult.OK, LoginDriver.ConnectWhenListed(new LoginForm(controller)));
+            Assert.True(controller.connection.connected);
+            Assert.Equal("VB1", Settings.Default.VBConnInfoName);
+            Assert.Equal("127.0.0.2", Settings.Default.VBConnInfoIP);
+            Assert.Equal((uint)VitalsBridgeCommType.Eth, Settings.Default.VBConnInfoSource);
+            controller.disconnect(ConnectionType.VitalsBridge);
         }
     }
 
