@@ -19,4 +19,4 @@ exec unshare -n bash -c '
   mono "$SIM" & sim=$!
   trap "kill $sim 2>/dev/null" EXIT
   sleep 1
-  if [ -n "$DISPLAY" ]; then mono "$EXE"; else xvfb-run -a mono "$EXE"; fi'
+  if [ -n "$DISPLAY" ]; then mono "$EXE"; else xvfb-run -a -s -noreset mono "$EXE"; fi'
