@@ -43,7 +43,7 @@ Partial Public Class EncriptX
             tempchr1 = Mid$(Password, k, 1)
             asci = asci + Asc(tempchr1)
         Next k
-        numran = Rnd(-asci)
+        numran = Rnd(-Math.Max(asci, 1))
         Randomize(asci)
         If forward = True Then
             temp = Password + stringdata
@@ -57,8 +57,8 @@ Partial Public Class EncriptX
                 tempchr1 = Mid$(temp, k, 1)
                 temppasswordasc = Asc(tempchr1)
                 temppasswordasc = temppasswordasc - m
-                If temppasswordasc < 0 Then temppasswordasc = temppasswordasc + maxasci
-                If temppasswordasc > maxasci Then temppasswordasc = temppasswordasc - maxasci
+                If temppasswordasc < 0 Then temppasswordasc = temppasswordasc + maxasci + 1
+                If temppasswordasc > maxasci Then temppasswordasc = temppasswordasc - maxasci - 1
                 tempchr1 = Chr(temppasswordasc)
                 e = e + tempchr1
             Next k
@@ -76,8 +76,8 @@ Partial Public Class EncriptX
             Else
                 temppasswordasc = temppasswordasc - m
             End If
-            If temppasswordasc < 0 Then temppasswordasc = temppasswordasc + maxasci
-            If temppasswordasc > maxasci Then temppasswordasc = temppasswordasc - maxasci
+            If temppasswordasc < 0 Then temppasswordasc = temppasswordasc + maxasci + 1
+            If temppasswordasc > maxasci Then temppasswordasc = temppasswordasc - maxasci - 1
             tempchr1 = Chr(temppasswordasc)
             e = e + tempchr1
         Next k

@@ -240,11 +240,15 @@ errorhandler:
         'data must be a complex array with length =2*number_of_data(i.e the array data (# of elements=2*# of vectors) where number_of_data is the length) Example if 2
         'egvectors are passed for IFFT, data is defined as data(0 to 7)
         'First two elemtns form the first vector and so on. The imaginary part of Nyquist freq is at data(1)
+        Dim i As Long
         Dim isign As Long
         Dim dummy As Long
         isign = setisign2(-2)
         isign = -2
         dummy = rfft(Data, number_of_data * 2, isign)
+        For i = 0 To number_of_data * 2 - 1
+            Data(i) = Data(i) / number_of_data
+        Next i
         IFFT = dummy
     End Function
 

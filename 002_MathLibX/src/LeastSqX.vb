@@ -28,7 +28,7 @@ Public Class LeastSqX
         End Set
     End Property
 
-    Private Sub swap(ByVal a As Object, ByVal b As Object)
+    Private Sub swap(ByRef a As Object, ByRef b As Object)
         Dim c As Object
         c = a
         a = b
@@ -141,6 +141,7 @@ polyfiterror:
         ' model is linear in each coefficient. It is never set back to True once cleared.
         GoodStep = True
         BestGuess = 0#
+        wt = 0.000001   ' difference step relative to each coefficient
         '
         '
         ' move the constants to a place where i can changed them
@@ -250,7 +251,7 @@ polyfiterror:
             Call Multiply_Matrix(Matrix1, Matrix1, Alpha, numco, numpoints, numco, True, False)
             ' Invert_Matrix works through a 20 by 20 array, so numco above 20 raises an error and
             ' FitData returns -1.
-            Call Invert_Matrix(Alpha, numco)
+            If Invert_Matrix(Alpha, numco) <> 0 Then GoTo fitdataerror
             ' Beta = transpose(J) times the weighted residuals, one entry per coefficient.
             Call Multiply_Matrix(Matrix1, Matrix2, Beta, numco, numpoints, 1, True, False)
             '
@@ -385,7 +386,7 @@ fitdataerror:
         cols = M
         ' Arrays are reference types, so matrix_invert writes the inverse into temp even though
         ' covar is declared ByVal.
-        j = matrix_invert(temp, cols)
+        Invert_Matrix = matrix_invert(temp, cols)
 
         'this should restore things in case of an error
         For i = 0 To M - 1

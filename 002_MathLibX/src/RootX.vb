@@ -31,6 +31,7 @@ Public Class RootX
             xx = m_xx
         End Get
         Set(ByVal Value As Double)
+            xxx = Value
             m_xx = Value
         End Set
     End Property

@@ -32,13 +32,20 @@ Public Class MathLibXTests
         Assert.True(fit.FitData(6, 2, xd, lineYd, sig, AddressOf Line, lineCo, p, chi, stdev) > 0)
         Assert.Equal(4.0, lineCo(0), 6)
         Assert.Equal(-0.5, lineCo(1), 6)
+
+        ' From a starting guess with a large coefficient, whose difference step must survive rounding.
+        lineCo = {1000000.0, 1.0}
+        Assert.True(fit.FitData(6, 2, xd, lineYd, sig, AddressOf Line, lineCo, p, chi, stdev) > 0)
+        Assert.Equal(4.0, lineCo(0), 6)
+        Assert.Equal(-0.5, lineCo(1), 6)
     End Sub
 
     <Fact>
-    Public Sub PolyfitReturnsMinusOneWhenTheArraysAreShort()
+    Public Sub PolyfitReturnsMinusOneWhenTheArraysAreShortOrTheFitIsSingular()
         Dim co(1) As Double
         Dim stdev As Double
         Assert.Equal(-1L, New LeastSqX().polyfit(5, 2, New Double() {0, 1}, New Double() {0, 1}, co, stdev))
+        Assert.Equal(-1L, New LeastSqX().polyfit(3, 2, New Double() {1, 1, 1}, New Double() {0, 1, 2}, co, stdev))
     End Sub
 
     <Fact>
@@ -49,8 +56,7 @@ Public Class MathLibXTests
         fft.FFT(data, 8)
         Assert.NotEqual(original, data)
         fft.IFFT(data, 8)
-        ' IFFT returns the data times the number of points; ICFFT scales it back itself.
-        Assert.Equal(original, data.Select(Function(d) Math.Round(d / 8, 9)))
+        Assert.Equal(original, data.Select(Function(d) Math.Round(d, 9)))
 
         Dim re() As Double = {1, 2, 3, 4}
         Dim im() As Double = {0, 1, 0, -1}
@@ -93,5 +99,12 @@ Public Class MathLibXTests
         Assert.True(crypt.encrypt("secret", text, False))
         Assert.Equal("Vital signs 120/80", text)
         Assert.False(crypt.encrypt("wrong!", locked, False))
+
+        ' Every character code from 0 to 255 comes back, 255 included.
+        Dim all = New String(Enumerable.Range(0, 256).Select(Function(c) Chr(c)).ToArray())
+        text = all
+        Assert.True(crypt.encrypt("secret", text, True))
+        Assert.True(crypt.encrypt("secret", text, False))
+        Assert.Equal(all, text)
     End Sub
 End Class
