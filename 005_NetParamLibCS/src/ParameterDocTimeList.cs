@@ -72,6 +72,9 @@ namespace NetParamLibCS
 			// 1.1 Get the String value
 			if (!DataSerialization.GetStringFromStream(data, ref valueStr))
 				return false;
+			// Strings arrive as UTF-8 bytes carried through the default encoding, as in ParameterDocValue
+			if (typeof(T) == typeof(String))
+				valueStr = Encoding.UTF8.GetString(DataSerialization.DefaultEncoding.GetBytes(valueStr));
 
 			// 1.2 Unstream the data into a highly typed object
 			try

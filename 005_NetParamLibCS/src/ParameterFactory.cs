@@ -171,8 +171,10 @@ namespace NetParamLibCS
                     {
                         newParam = new ParameterWebAPIValue<bool>(aVariantData, aSetParamCall);
                     }
-                    // A BOOL setting that is neither documentation nor WEBAPI stays null and is
-                    // neither registered nor created.
+                    else
+                    {
+                        newParam = new ParameterVariableBool(aVariantData, aSetParamCall);
+                    }
                     break;
 
                 case (int)VariantType.ENUM:

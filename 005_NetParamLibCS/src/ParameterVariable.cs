@@ -136,6 +136,24 @@ namespace NetParamLibCS
         }
     }
 
+    public class ParameterVariableBool : ParameterVariable<bool>
+    {
+        public ParameterVariableBool(VariantData aVariantData, SetParamCall aSetParamCall)
+            : base(aVariantData, aSetParamCall)
+        {
+        }
+
+        protected override bool GetValueFromStream(MemoryStream data, ref bool value)
+        {
+            return DataSerialization.GetBoolFromStream(data, ref value);
+        }
+
+        protected override void PushValueOntoStream(MemoryStream stream, bool value)
+        {
+            DataSerialization.PushBoolOntoStream(stream, value);
+        }
+    }
+
     /// <summary>
     /// The double travels as text in the network culture.
     /// </summary>

@@ -39,7 +39,9 @@ public class ParameterTests
         Assert.IsType<ParameterVariableInteger>(make(ParameterType.VARIABLE, VariantType.INTEGER));
         Assert.IsType<ParameterVariableDouble>(make(ParameterType.VARIABLE, VariantType.DOUBLE));
         Assert.IsType<ParameterVariableString>(make(ParameterType.VARIABLE, VariantType.GENERIC_STRING));
-        Assert.Null(make(ParameterType.VARIABLE, VariantType.BOOL));
+        var localFlag = (ParameterVariableBool)make(ParameterType.VARIABLE, VariantType.BOOL);
+        localFlag.paramValue = true;
+        Assert.True(localFlag.paramValue);
         Assert.IsType<Parameter>(make(ParameterType.VARIABLE, (VariantType)99));
 
         VariantData described = describe(ParameterType.WEBAPI, VariantType.INTEGER, "7");
@@ -107,6 +109,11 @@ public class ParameterTests
         // A key without a value is refused; a type with no time-list tag is not supported.
         Assert.Equal(0, list.SetValue("TimeListInt(a|6)"));
         Assert.Equal(new[] { 5 }, list.paramValue.Select(p => p.Key));
+
+        // Strings arrive as UTF-8 bytes, as a single value's do.
+        var names = new ParameterDocTimeList<string>(describe(ParameterType.DOCUMENTATION, VariantType.TIMELIST_INT), null);
+        names.SetValue(NetDataLib.DataSerialization.DefaultEncoding.GetString(Encoding.UTF8.GetBytes("TimeListGString(r|1000|Grüße)")));
+        Assert.Equal("Grüße", names.paramValue.Single().Value);
         Assert.Throws<NotSupportedException>(() => new ParameterDocTimeList<long>(describe(ParameterType.DOCUMENTATION, VariantType.TIMELIST_INT), null));
     }
 
