@@ -16,8 +16,8 @@ namespace SimMan3GVitalsBridge
         VitalsBridgeConnectionInfo vitalsBridgeServerInfo;
         IPEndPoint groupEP = new IPEndPoint(IPAddress.Any, 14996);
         /// <summary>
-        /// Keeps one text buffer per broadcast client, matched by index to udpBroadcastList; there
-        /// are 5 slots, so more than 5 local IPv4 addresses would run past them.
+        /// Keeps one text buffer per broadcast client, matched by index to udpBroadcastList; it
+        /// starts with 5 slots, and instantiate adds one for each client beyond them.
         /// </summary>
         List<String> vbNetResponses = new List<String>(5);
         /// <summary>
@@ -118,7 +118,7 @@ namespace SimMan3GVitalsBridge
                                 // ReadLine waits for a newline; a device that replies without one
                                 // gives a timeout and the next probe is tried.
                                 string readLine = sp.ReadLine();
-                                vbSer = parseDataResponse(readLine);
+                                vbSer = parseDataResponse(ref readLine);
                                 if (vbSer.source.Equals(VitalsBridgeCommType.Serial))
                                 {
                                     vbSer.comPortName = sp.PortName;
@@ -185,7 +185,7 @@ namespace SimMan3GVitalsBridge
             return count;
         }
 
-        private VitalsBridgeIDResponse parseDataResponse(string dataRecvd)
+        private VitalsBridgeIDResponse parseDataResponse(ref string dataRecvd)
         {
             try
             {
@@ -216,7 +216,7 @@ namespace SimMan3GVitalsBridge
                             remainingStr = dataRecvd.Substring(0, startOfId);
                         if (dataRecvd.Length > endOfId)
                             remainingStr += dataRecvd.Substring(endOfId + 1);
-                        // The leftover text is only logged; the caller's buffer is not changed.
+                        // The leftover text goes back to the caller's buffer.
                         dataRecvd = remainingStr;
 
                         Console.WriteLine("Remaining data responses: " + dataRecvd);
@@ -311,18 +311,20 @@ namespace SimMan3GVitalsBridge
 
                         // try to parse that response
                         // (note that vb replies with "[id]" and broadcast pings with "[ID]")
-                        VitalsBridgeIDResponse response = parseDataResponse(vbNetResponses[i]);
+                        string responses = vbNetResponses[i];
+                        VitalsBridgeIDResponse response = parseDataResponse(ref responses);
+                        vbNetResponses[i] = responses;
                         // The address is the last datagram's sender, set after parsing.
                         response.ipAddress = client.receiveSource;
                         
                         if (ethConnOnly)
                         {
                             if (response.source.Equals(VitalsBridgeCommType.Eth) || response.source.Equals(VitalsBridgeCommType.Serial))
-                                newServersFound = updateRespondingVBList(response);
+                                newServersFound |= updateRespondingVBList(response);
                         }
                         else
                         {
-                            newServersFound = updateRespondingVBList(response);
+                            newServersFound |= updateRespondingVBList(response);
                         }
 
                         // Buffers past 120 characters are emptied so unparsable text cannot grow
@@ -379,6 +381,8 @@ namespace SimMan3GVitalsBridge
                         // 3. build a list of udpClients (one for each ipv4 address)
                         AsyncUDPClient client = new AsyncUDPClient(true);
                         udpBroadcastList.Add(client);
+                        if (vbNetResponses.Count < udpBroadcastList.Count)
+                            vbNetResponses.Add("");
                     }
                 }
             }
@@ -421,9 +425,10 @@ namespace SimMan3GVitalsBridge
 
             if (vbType.Equals(VitalsBridgeCommType.Serial))
             {
+                SerialPort sp = null;
                 try
                 {
-                    SerialPort sp = new SerialPort(vbPortOrIP, 57600);
+                    sp = new SerialPort(vbPortOrIP, 57600);
                     sp.ReadTimeout = 500;
                     sp.WriteTimeout = 500;
 
@@ -433,18 +438,20 @@ namespace SimMan3GVitalsBridge
                     if (sp.IsOpen)
                     {
                         sp.WriteLine("[ASSOC]" + vbName + "@");
-                        // Without an "[assoc]" reply no exception is raised, the port is closed,
-                        // and the caller still marks the connection made.
+                        // Without an "[assoc]" reply the association fails and the port is closed.
                         if (sp.ReadLine().StartsWith("[assoc]"))
                         {
                             vitalsBridgeServerInfo = new VitalsBridgeConnectionInfo(vbPortOrIP, vbName, vbType);
                             Console.WriteLine("Now associated with VitalsBridge " + vbName + " on " + vbPortOrIP);
                         }
+                        else throw new ConnectionException("Invalid response to the association request");
                     }
                     sp.Close();
                 }
                 catch (Exception sp_ex)
                 {
+                    if (sp != null && sp.IsOpen)
+                        sp.Close();
                     throw new ConnectionException("Cannot open serial port or communicate over " + vbPortOrIP + ": " + sp_ex.Message);
                 }
             }
@@ -475,6 +482,7 @@ namespace SimMan3GVitalsBridge
                         // waitCount reaches 10 only when no reply came in time.
                         if (waitCount >= 10)
                         {
+                            udp.Close();
                             throw new ConnectionException("Timeout: no response to association request for device " + remoteEP.ToString());
                         }
                         else
@@ -487,15 +495,17 @@ namespace SimMan3GVitalsBridge
                             }
                             else
                             {
+                                udp.Close();
                                 throw new ConnectionException("Invalid response from " + remoteEP.ToString() + ": " + recvStr);
                             }
                         }
-                        // Not reached when a ConnectionException is thrown above, so the sockets
-                        // stay open in those paths.
+                        // Not reached when a ConnectionException is thrown above; each throw
+                        // closes the client first.
                         udp.Close();
                     }
                     else
                     {
+                        udp.Close();
                         throw new ConnectionException("No [assoc] response received from " + remoteEP.ToString());
                     }
                 }

@@ -1,4 +1,7 @@
+using System;
+using System.IO;
 using System.Net;
+using System.Text.RegularExpressions;
 using System.Threading;
 using System.Windows.Forms;
 using SimMan3GVitalsBridge.Common;
@@ -11,13 +14,13 @@ using Xunit;
 
 public class VitalsBridgeConnectionTests
 {
-    /// <summary>Searches through the controller, as the dialog does, until the list holds a server.</summary>
-    private static string search(VBConnectionController controller, out int events)
+    /// <summary>Searches through the controller, as the dialog does, until the list holds a server and done, if given, holds.</summary>
+    private static string search(VBConnectionController controller, out int events, Func<bool> done = null)
     {
         int raised = 0;
         controller.connection.serverListUpdatedEvent += (s, e) => Interlocked.Increment(ref raised);
         controller.searchForServers(true);
-        for (int i = 0; i < 40 && controller.connection.getServerNameList().Count == 0; i++)
+        for (int i = 0; i < 40 && (controller.connection.getServerNameList().Count == 0 || (done != null && !done())); i++)
             Thread.Sleep(100);
         controller.searchForServers(false);
         events = raised;
@@ -28,13 +31,14 @@ public class VitalsBridgeConnectionTests
     [Fact]
     public void SearchListsTheDeviceAndConnectAssociates()
     {
-        using (new DeviceStandIn())
+        using (var device = new DeviceStandIn())
         {
             var controller = new VBConnectionController();
             int events;
-            string server = search(controller, out events);
+            // Six search rounds: each round's reply is read on its own, so nearly every round tells of the list.
+            string server = search(controller, out events, () => Regex.Matches(device.Received, "v2.2").Count >= 6);
             Assert.Equal("Eth:VB1:127.0.0.2", server);
-            Assert.True(events > 0);
+            Assert.True(events >= 4, events + " list updates");
 
             controller.connect(server);
             Assert.True(controller.connection.connected);
@@ -93,16 +97,54 @@ public class VitalsBridgeConnectionTests
             for (int i = 0; i < 50 && !device.Received.Contains("[VER]"); i++) Thread.Sleep(20);
             Assert.Contains("[VER]", device.Received);
         }
+
+        // With no usable link nothing is sent or read.
+        var none = new VitalsBridgeComm("none", 57600, "", 14996, "VB1", VitalsBridgeCommType.Unknown);
+        none.Send("[VER]@");
+        none.Receive();
+        Assert.False(none.isAssociated);
+        none.Close();
+    }
+
+    /// <summary>This process's UDP sockets bound to port 14996 and its open serial ports.</summary>
+    private static int heldPorts()
+    {
+        int sockets = Regex.Matches(File.ReadAllText("/proc/net/udp"), @"^ *\d+: [0-9A-F]{8}:3A94 ", RegexOptions.Multiline).Count;
+        var ls = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("ls", "-l /proc/" + System.Diagnostics.Process.GetCurrentProcess().Id + "/fd") { UseShellExecute = false, RedirectStandardOutput = true });
+        return sockets + Regex.Matches(ls.StandardOutput.ReadToEnd(), "-> /dev/tty").Count;
+    }
+
+    [Fact]
+    public void CommResetOpensTheNamedLinkAndReleasesTheOldOne()
+    {
+        int held = heldPorts();
+        using (new DeviceStandIn())
+        {
+            var comm = new VitalsBridgeComm("none", 57600, "127.0.0.2", 14996, "VB1", VitalsBridgeCommType.Eth);
+            Assert.True(comm.isAssociated);
+            comm.Reset("/dev/ttyNone", 57600, "", 14996, "VB1", VitalsBridgeCommType.Serial);
+            Assert.Equal(VitalsBridgeCommType.Unknown, comm.connectionInfo.commSource);
+            // The machine's serial port, where it has one, is opened after a failed one.
+            comm.Reset("/dev/ttyS0", 57600, "", 14996, "VB1", VitalsBridgeCommType.Serial);
+            Assert.Equal(File.Exists("/dev/ttyS0") ? VitalsBridgeCommType.Serial : VitalsBridgeCommType.Unknown, comm.connectionInfo.commSource);
+            comm.Reset("none", 57600, "127.0.0.2", 14996, "VB1", VitalsBridgeCommType.Eth);
+            Assert.True(comm.isAssociated);
+            comm.Close();
+        }
+        Assert.Equal(held, heldPorts());
     }
 
     [Theory]
     [InlineData("VB1")]                    // wrong number of parts
     [InlineData("Eth:VB1:127.0.0")]        // bad address
     [InlineData("Eth:VB9:127.0.0.9")]      // no device answers there
+    [InlineData("Serial:VB9:/dev/ttyS0")]  // no device answers on the machine's serial port (if it has one)
     public void AFailedConnectThrowsAndLeavesItNotConnected(string server)
     {
         var connection = new SimMan3GVitalsBridge.VitalsBridgeConnection(false);
+        int held = heldPorts();
         Assert.Throws<ConnectionException>(() => connection.connect(server));
         Assert.False(connection.connected);
+        Assert.Equal(held, heldPorts());
     }
 }

@@ -63,9 +63,12 @@ namespace SimMan3GVitalsBridge.Common
         public string dataReceived
         {
             get {
-                string str = responseData;
-                responseData = "";
-                return str;
+                lock (this)
+                {
+                    string str = responseData;
+                    responseData = "";
+                    return str;
+                }
             }
         }
 
@@ -177,7 +180,7 @@ namespace SimMan3GVitalsBridge.Common
                 if (receivedBytes.Length > 0)
                 {
                     // Replies are appended, not replaced, until dataReceived is read.
-                    responseData += Encoding.ASCII.GetString(receivedBytes);
+                    lock (this) responseData += Encoding.ASCII.GetString(receivedBytes);
                 }
                 Console.WriteLine("From " + recvIPAddr.ToString() + ": " + responseData);
                 

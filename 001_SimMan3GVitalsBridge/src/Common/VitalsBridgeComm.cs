@@ -27,6 +27,7 @@ namespace SimMan3GVitalsBridge.Common
         {
             if (vbCommType == VitalsBridgeCommType.Serial)
             {
+                if (vitalsBridgeUDP != null) { vitalsBridgeUDP.Close(); }
                 try
                 {
                     // A port that is already open is left alone, so calling Initialize again with
@@ -38,6 +39,8 @@ namespace SimMan3GVitalsBridge.Common
                         {
                             comPort = new SerialPort(comPortStr, comPortBaudRate);
                         }
+                        comPort.PortName = comPortStr;
+                        comPort.BaudRate = comPortBaudRate;
                         // The 50 ms read and write timeouts keep ReadLine and WriteLine from
                         // blocking the caller. A timeout raises an exception, which Send and
                         // Receive turn into "not sent" or an empty reply.
@@ -70,12 +73,17 @@ namespace SimMan3GVitalsBridge.Common
                     vitalsBridgeUDP = new AsyncUDPClient(false);
                     vitalsBridgeUDP.Connect(vbIPEndPoint);
                     connInfo = new VitalsBridgeConnectionInfo(ip, vbNameStr, vbCommType);
+                    if (comPort != null) { comPort.Close(); }
                     comPort = null;
                 }
                 else
                 {
                     connInfo = new VitalsBridgeConnectionInfo(IPAddress.None, vbNameStr, VitalsBridgeCommType.Unknown);
                 }
+            }
+            else
+            {
+                connInfo = new VitalsBridgeConnectionInfo(IPAddress.None, vbNameStr, VitalsBridgeCommType.Unknown);
             }
         }
 
@@ -89,8 +97,8 @@ namespace SimMan3GVitalsBridge.Common
         }
 
         /// <summary>
-        /// Only the UDP client is closed before re-initializing. An open serial port is kept, and
-        /// Initialize reuses it as it is.
+        /// Only the UDP client is closed before re-initializing. An open serial port is kept while
+        /// the link stays serial, and Initialize reuses it as it is.
         /// </summary>
         public void Reset(string comPortStr, int comPortBaudRate, string ipAddrStr, int udpPort, string vbNameStr, VitalsBridgeCommType vbCommType)
         {

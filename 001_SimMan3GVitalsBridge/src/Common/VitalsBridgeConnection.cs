@@ -18,7 +18,7 @@ namespace SimMan3GVitalsBridge.Common
 
         /// <summary>
         /// Five slots are prefilled with empty strings so fragments can be appended by client index
-        /// straight away.
+        /// straight away; instantiate adds one for each client beyond them.
         /// </summary>
         private List<string> vbResponses = new List<string>(5);
 
@@ -126,13 +126,14 @@ namespace SimMan3GVitalsBridge.Common
                         {
                             // When a v1 tag is present it is used in place of the v2 tag, so a
                             // buffer holding both is cut at the v1 reply.
+                            String idTag = idString2;
                             if (vbResponses[i].Contains(idString))
-                                idString2 = idString;
-                            // The last tag and the first '@' are used, so a stale partial reply
-                            // before a complete one is skipped. The check below needs the
-                            // terminator to come after the tag.
-                            int idIndex = vbResponses[i].LastIndexOf(idString2);
+                                idTag = idString;
+                            // The first '@' and the last tag before it are used, so a stale partial
+                            // reply before a complete one is skipped and a second complete reply
+                            // stays for the next round.
                             int fragIndex = vbResponses[i].IndexOf('@');
+                            int idIndex = vbResponses[i].LastIndexOf(idTag, fragIndex);
                             if (fragIndex > idIndex) // End after start
                             {
                                 // Extract broken out response and the remaining fragment
@@ -258,6 +259,8 @@ namespace SimMan3GVitalsBridge.Common
                         udpBroadcastIPsList.Add(broadcastAddr);
                         AsyncUDPClient broadcastClient = new AsyncUDPClient(true);
                         udpBroadcastList.Add(broadcastClient);
+                        if (vbResponses.Count < udpBroadcastList.Count)
+                            vbResponses.Add("");
                     }
                 }
             }
@@ -319,6 +322,7 @@ namespace SimMan3GVitalsBridge.Common
                     }
                     if (waitCount >= 10)
                     {
+                        assocClient.Close();
                         throw new ConnectionException("Timeout: no response to association request for device " + serverEndPoint.ToString());
                     }
 
@@ -334,6 +338,7 @@ namespace SimMan3GVitalsBridge.Common
                     }
                     else
                     {
+                        assocClient.Close();
                         throw new ConnectionException("Invalid response from " + serverEndPoint.ToString()
                             + ": " + response);
                     }
@@ -342,6 +347,7 @@ namespace SimMan3GVitalsBridge.Common
                 }
                 else
                 {
+                    assocClient.Close();
                     throw new ConnectionException("No [assoc] response received from " + serverEndPoint.ToString());
                 }
             }

@@ -125,6 +125,7 @@ namespace VitalsBridgeNetworkConfig
                 if (vbInfo == null)
                 {
                     Console.WriteLine("vb Srver Info is null!!!");
+                    throw new Exception("No connection information for " + vitalsBridgeLB.SelectedItem);
                 }
 
                 // Save settings                
