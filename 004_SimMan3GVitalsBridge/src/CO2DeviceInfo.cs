@@ -33,7 +33,7 @@ namespace SimMan3GVitalsBridge
                 // 0.01 or lower.
                 double co2 = co2Data[0].item1 - 5;
                 double co2Flow = co2Data[0].item2 - .03;
-                bool done = false;
+                bool done = co2Data[0].item1 <= 0;
                 while (co2Flow > .005 && co2 > 0)
                 {
                     if (co2Flow < .005)
@@ -49,10 +49,11 @@ namespace SimMan3GVitalsBridge
                     co2Data.Add(new Common.NumericPair<double>(co2, co2Flow));
                     co2 = co2 - 5; co2Flow = co2Flow - 0.03;
                 }
-                // The loop never sets done, because its condition is false once co2 is below zero,
-                // so a zero-CO2 point using the last flow value is always added.
+                // Unless the lowest measured point is already at zero CO2, a zero-CO2 point is
+                // added, its flow held at the 0.005 floor.
                 if (!done)
                 {
+                    co2Flow = Math.Max(co2Flow, 0.005);
                     co2Data.Add(new Common.NumericPair<double>(0, co2Flow));
                     Console.WriteLine("CO2 = 0, flow = " + co2Flow);
                 }

@@ -45,12 +45,13 @@ namespace SimMan3GVitalsBridge
         public void remove(string calName)
         {
             bool wasRemoved = false;
-            if (calList.IndexOf(calName) > 0)
+            int index = calList.IndexOf(calName);
+            if (index > 0)
             {
                 wasRemoved = calList.Remove(calName);
-                // Steps the selection back when it would otherwise point at the sentinel or past
-                // the end.
-                if (wasRemoved && this.selected >= (this.calList.Count - 1))
+                // Steps the selection back when an entry before it goes, or when it would otherwise
+                // point at the sentinel or past the end.
+                if (wasRemoved && (index < this.selected || this.selected >= (this.calList.Count - 1)))
                 {
                     this.selected--;
                 }
@@ -60,7 +61,8 @@ namespace SimMan3GVitalsBridge
         }
 
         /// <summary>
-        /// Removes every custom entry, leaving only the default and the sentinel.
+        /// Removes every custom entry, leaving only the default and the sentinel, and selects the
+        /// default.
         /// </summary>
         public void clear()
         {
@@ -70,6 +72,7 @@ namespace SimMan3GVitalsBridge
                 {
                     this.calList.RemoveAt(this.calList.Count - 2);
                 }
+                this.selected = 0;
             }
             catch
             {

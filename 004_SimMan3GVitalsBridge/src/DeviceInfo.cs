@@ -103,8 +103,9 @@ namespace SimMan3GVitalsBridge
         }
 
         /// <summary>
-        /// From the current position, finds the Calibration whose Name is this device type and
-        /// whose Type is the selected calibration; attribute order must be Name then Type.
+        /// From the current position to the end of the device, finds the Calibration whose Name is
+        /// this device type and whose Type is the selected calibration; attribute order must be
+        /// Name then Type.
         /// </summary>
         private Boolean seekCal(XmlTextReader reader)
         {
@@ -116,7 +117,7 @@ namespace SimMan3GVitalsBridge
                 {
                     reader.Read();
 
-                    if (reader.NodeType.Equals(XmlNodeType.EndElement) && reader.Name.Equals("Devices"))
+                    if (reader.NodeType.Equals(XmlNodeType.EndElement) && (reader.Name.Equals("Devices") || reader.Name.Equals("Device")))
                     {
                         found = true;
                         calFlag = false;
@@ -151,6 +152,7 @@ namespace SimMan3GVitalsBridge
         /// </summary>
         protected void refreshCalList()
         {
+            XmlTextReader reader = null;
             try
             {
                 // Create some calibrations...
@@ -163,18 +165,18 @@ namespace SimMan3GVitalsBridge
                 }
                 
                 // Resolver is null so external entities and DTDs are not fetched.
-                XmlTextReader reader = new XmlTextReader(this.deviceConfigURL);
+                reader = new XmlTextReader(this.deviceConfigURL);
                 reader.XmlResolver = null;
 
                 if (this.seekDevice(reader, this.deviceID))
                 {
                     bool moreCalFlag = false;
-                    // Reads to the end of Devices, so Calibration elements of devices after this
-                    // one are also picked up.
+                    // Reads to the end of this Device, so only its own Calibration elements are
+                    // picked up.
                     while (!moreCalFlag)
                     {
                         reader.Read();
-                        if (reader.NodeType.Equals(XmlNodeType.EndElement) && reader.Name.Equals("Devices"))
+                        if (reader.NodeType.Equals(XmlNodeType.EndElement) && (reader.Name.Equals("Devices") || reader.Name.Equals("Device")))
                         {
                             moreCalFlag = true;
                         }
@@ -213,7 +215,11 @@ namespace SimMan3GVitalsBridge
                     catch { this.calList.selectedCalibration = "Default"; }
                 }
             }
-            catch (Exception e) { throw new CalException("Error building list of calibrations names from " + this.deviceConfigURL + " - " + e.Message); }
+            catch (Exception e)
+            {
+                if (reader != null) { reader.Close(); }
+                throw new CalException("Error building list of calibrations names from " + this.deviceConfigURL + " - " + e.Message);
+            }
         }
 
         /// <summary>
@@ -571,7 +577,8 @@ namespace SimMan3GVitalsBridge
             for (int ii = 0; ii < (sortedCalData.Count - 1); ++ii)
             {
                 Common.NumericPair<double> itemA = sortedCalData[ii];
-                calDataCopy.Add(itemA);
+                // Each inner point was added as the end of the gap before it.
+                if (ii == 0) { calDataCopy.Add(itemA); }
                 Common.NumericPair<double> itemB = sortedCalData[ii + 1];
                 // add in numPoints equally spaced points in-between these two
                 var step_X = (itemB.item1 - itemA.item1) / numPoints;

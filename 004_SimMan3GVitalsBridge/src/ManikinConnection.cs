@@ -122,7 +122,7 @@ namespace SimMan3GVitalsBridge
             // The last matching name wins; serverURI keeps its previous value when none matches.
             for (int ii = 0; ii < availableManikinNames.Count; ++ii)
             {
-                if (availableManikinNames[ii].Equals(selectedManikinName))
+                if (availableManikinNames[ii].Equals(selectedManikinName) && availableManikinIPs[ii].AddressList.Any())
                 {
                     serverURI = availableManikinIPs[ii].AddressList.First().Item1.ToString();
                 }

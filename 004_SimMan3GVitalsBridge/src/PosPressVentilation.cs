@@ -43,8 +43,8 @@ namespace SimMan3GVitalsBridge
             {
                 // Example: a breath lasting 4000 ms gives 60000/4000 = 15 per minute.
                 double rr = 60000.0 / this.breathTime;
-                // Averages with the previous estimate; the first breath after reset is halved
-                // because rr starts at 0.
+                // Averages with the previous estimate; the first breath after reset stands alone.
+                if (this.rr == 0) { this.rr = rr; }
                 this.rr = (this.rr + rr) / 2.0;
                 this.stateTransitionCnt = 0;
                 this.breathTime = 0;

@@ -26,9 +26,8 @@ namespace SimMan3GVitalsBridge {
                     return false;
             } catch (Exception except) {
                 MessageBox.Show("Exception: " + except.Message + (except.InnerException != null ? "\n\nInnerException: " + except.InnerException.Message : ""));
-                // Rethrows after showing the message, so Main's own handler shows a second box for
-                // the same exception.
-                throw except;
+                // The message has been shown; Main goes on as after a cancelled dialog.
+                return false;
             }
         }
 
@@ -52,10 +51,11 @@ namespace SimMan3GVitalsBridge {
                     Console.WriteLine("Connecting");
                     VitalsBridgeConnectionInfo vitalsBridgeConnInfo = vitalsBridgeConnController.connection.serverInfo;  
 
-                    // The comparison only prints a message; execution goes on and the next line
-                    // dereferences the value anyway.
-                    if (vitalsBridgeConnInfo.Equals(null)) {
+                    // Without the connection's information the program cannot go on; Main's handler
+                    // shows why.
+                    if (vitalsBridgeConnInfo == null) {
                         Console.WriteLine("vb Srver Info is null!!!");
+                        throw new Exception("No connection information for VitalsBridge " + vitalsBridgeConnController.connection.server);
                     }
                     Properties.Settings.Default.VBConnInfoIP = vitalsBridgeConnInfo.ipAddress.ToString();
                     Properties.Settings.Default.VBConnInfoName = vitalsBridgeConnInfo.serverName;

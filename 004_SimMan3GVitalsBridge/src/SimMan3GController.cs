@@ -443,6 +443,9 @@ namespace SimMan3GVitalsBridge {
                         vitalsBridgeController.addLogData(DeviceType.VitalsBridge, "Repausing Simulation", DataStreamDirection.Incoming);
                         simPausedTimeMS = 0;
                         simPausedVar.Trigger();
+                    } else if (simPausedVar != null && !simPausedVar.Value) {
+                        // Unpaused before the automatic unpause: the pause is over.
+                        simPausedTimeMS = 0;
                     }
 
                     if (vitalsBridgeController != null) {

@@ -503,7 +503,7 @@ namespace SimMan3GVitalsBridge
         private int getWaveIndex(List<KeyValuePair<int, int>> samples, int lastTimeStamp)
         {
             // Rule: returns the last index whose time stamp is at or below lastTimeStamp. If every
-            // sample is newer, it returns the last index instead of 0.
+            // sample is newer, it returns 0.
             if (samples.Count == 0)
             {
                 return 0;
@@ -525,12 +525,11 @@ namespace SimMan3GVitalsBridge
                     }
                 }
                 
-                // When every sample is newer than lastTimeStamp, only the final sample is
-                // examined. For stamps {10,20,30} and last = 5, index becomes 2, so the samples at
-                // 10 and 20 are skipped.
+                // When every sample is newer than lastTimeStamp, all of them are examined. For
+                // stamps {10,20,30} and last = 5, index becomes 0.
                 if (!lastTimeStampFound)
                 {
-                    index = samples.Count - 1;
+                    index = 0;
                 }
             }
             catch (Exception ex)
@@ -619,12 +618,12 @@ namespace SimMan3GVitalsBridge
                     Console.WriteLine(dtStr);
                 }
 
-                // When nothing was sent, the stamp jumps to the newest sample and the timer
-                // resets, so the same backlog is not evaluated again on the next call.
+                // When nothing was sent, the stamp jumps to the newest sample, so the same backlog
+                // is not evaluated again on the next call; the time gathered so far counts toward
+                // the next send.
                 if (sampleCount == 0 && samples.Count > 0)
                 {
                     lastTimeStamp = samples.Last().Key;
-                    timeMS = 0;
                 }
             }
             catch (Exception ex)
@@ -1112,7 +1111,7 @@ namespace SimMan3GVitalsBridge
                     }
 
                     // A buffer that starts with '[' and has an '@' but no ']' is thrown away whole
-                    // rather than kept for the next read, so a reply split across reads is lost.
+                    // as malformed; one with no '@' yet waits for the rest of its reply.
                     if (dataRecvd.StartsWith("[") && dataRecvd.Contains("@") && !dataRecvd.Contains("]"))
                     {
                         // Pop this message, because it is incomplete
@@ -1141,9 +1140,9 @@ namespace SimMan3GVitalsBridge
                         }
                     }
 
-                    // Whatever is left after the loop is discarded, so partial data never carries
-                    // over into the next call.
-                    dataRecvd = "";
+                    // A message left unfinished after the loop is kept for the next read to
+                    // complete; anything else is discarded.
+                    dataRecvd = dataRecvd.StartsWith("[") ? dataRecvd : "";
                 }
             }
         }
@@ -1613,15 +1612,13 @@ namespace SimMan3GVitalsBridge
         /// <exception cref="ArgumentNullException">If reader provides invalid XML value, exception will be thron.</exception>
         public static string getXMLText(XmlTextReader reader)
         {
-            // This reads forward until a Text node. At end of input NodeType stays None, so on XML
-            // with no text node this loop never exits.
-            while (reader.NodeType != XmlNodeType.Text)
+            // This reads forward until a Text node, or to the end of input, where the throw below
+            // reports it.
+            while (reader.NodeType != XmlNodeType.Text && !reader.EOF)
             {
                 reader.Read();
             }
 
-            // After the loop, NodeType is always Text, so this branch always returns and the throw
-            // below is never reached.
             if (reader.NodeType == XmlNodeType.Text)
             {
                 return reader.Value;
@@ -1640,7 +1637,7 @@ namespace SimMan3GVitalsBridge
         /// <exception cref="System.ArgumentException">If reader provides invalid XML value, exception will be thron.</exception>
         public static int getXMLIntVal(XmlTextReader reader)
         {
-            while (reader.NodeType != XmlNodeType.Text)
+            while (reader.NodeType != XmlNodeType.Text && !reader.EOF)
             {
                 reader.Read();
             }
@@ -1672,7 +1669,7 @@ namespace SimMan3GVitalsBridge
         /// <exception cref="System.ArgumentException">If reader provides invalid XML value, exception will be thron.</exception>
         public static double getXMLDoubleVal(XmlTextReader reader)
         {
-            while (reader.NodeType != XmlNodeType.Text)
+            while (reader.NodeType != XmlNodeType.Text && !reader.EOF)
             {
                 reader.Read();
             }

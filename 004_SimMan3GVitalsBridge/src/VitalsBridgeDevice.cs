@@ -302,7 +302,7 @@ namespace SimMan3GVitalsBridge
                 logIncomingMessage("    from " + deviceConfigURL);
                 logIncomingMessage(co2Info.selectedCal + " CO2 cal data");
             } catch(Exception spo2ex) {
-                logIncomingMessage("Cannot configure " + co2Info.selectedCal +
+                logIncomingMessage("Cannot configure " + co2Info?.selectedCal +
                     " CO2 cal data from Devices.xml: " + spo2ex.Message);
             }
         }
@@ -322,7 +322,7 @@ namespace SimMan3GVitalsBridge
             }
             catch (Exception spo2ex)
             {
-                logIncomingMessage("Cannot configure " + spo2Info.selectedCal +
+                logIncomingMessage("Cannot configure " + spo2Info?.selectedCal +
                     " SpO2 cal data from Devices.xml: " + spo2ex.Message);
             }
         }
@@ -335,7 +335,7 @@ namespace SimMan3GVitalsBridge
                 logIncomingMessage("    from " + deviceConfigURL);
                 logIncomingMessage(temperatureInfo.selectedCal + " temperature cal data");
             } catch (Exception temperatureEx) {
-                logIncomingMessage("Cannot configure " + temperatureInfo.selectedCal +
+                logIncomingMessage("Cannot configure " + temperatureInfo?.selectedCal +
                     " temperature cal data from Devices.xml: " + temperatureEx.Message);
             }
         }
@@ -377,7 +377,7 @@ namespace SimMan3GVitalsBridge
                         if (vbState.Length == 4) {
                             checkCuffOrCO2Supply = Convert.ToInt32(vbState[3]) > 0;
                         }
-                    } else if (vbState.Length == 0) {
+                    } else if (vbState.Length == 1) {
                         vbRAM = Convert.ToInt32(data.Substring(4));
                     }
                 } catch { }
@@ -804,7 +804,8 @@ namespace SimMan3GVitalsBridge
         private void sendTemp(double value, string temperatureStr, int tempChannel) {
             // The clamp applies only to the corrected value that is sent. temp1 and temp2 keep the
             // uncorrected input, which is corrected again on every resend.
-            double correctedTempVal = temperatureInfo.getCorrectedTemperature(value);
+            // Without a temperature calibration the value goes out uncorrected.
+            double correctedTempVal = temperatureValid ? temperatureInfo.getCorrectedTemperature(value) : value;
             double minTempVal = 16;
             double maxTempVal = 55;
             // A corrected value outside 16..55 is logged, then clamped. For example, a corrected

@@ -1,6 +1,10 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
+using System.Net.Sockets;
+using System.Text;
+using System.Text.RegularExpressions;
 using SimMan3GVitalsBridge;
 using SimMan3GVitalsBridge.Common;
 using Xunit;
@@ -33,6 +37,59 @@ public class BridgingTests
             finally
             {
                 simMan3G.stopRequestingSimMan3GData();
+                controller.StopDevices();
+            }
+        }
+    }
+
+    [Fact]
+    public void BaggingSetsTheRateAgainAfterAPause()
+    {
+        Bench.Prepare("RespiratoryRate=5");
+        using (var device = new DeviceStandIn())
+        {
+            ManikinConnectionController manikin = Bench.ConnectManikin();
+            VitalsBridgeController controller = Bench.Keep(VitalsBridgeController.Instantiate());
+            SimMan3GController simMan3G = Bench.Keep(SimMan3GController.Instantiate(controller, manikin.connection));
+            try
+            {
+                Assert.True(Bench.WaitFor(() => device.Received.Contains("[RR]5"), 30000), device.Received);
+                Bench.SetManikinValue("Pause Simulation", "1");
+                Assert.True(Bench.WaitFor(() => simMan3G.manikinPaused));
+                System.Threading.Thread.Sleep(500);
+                Bench.SetManikinValue("Pause Simulation", "0");
+                Bench.SetManikinValue("artificialVentilations", "1");
+                // One bagged breath of two seconds: inspiration, expiration, inspiration; 30 a minute.
+                foreach (string direction in new[] { "1", "2", "1" })
+                {
+                    Bench.SetManikinValue("bagMaskVentilationDirection", direction);
+                    System.Threading.Thread.Sleep(1000);
+                }
+                Assert.True(Bench.WaitFor(() => Regex.IsMatch(device.Received, @"\[RR\](2[6-9]|3[0-4])\b")), device.Received);
+            }
+            finally
+            {
+                simMan3G.stopRequestingSimMan3GData();
+                controller.StopDevices();
+            }
+        }
+    }
+
+    [Fact]
+    public void CalibrationsThatFailToLoadLeaveTheVitalsGoingOut()
+    {
+        File.WriteAllText(Path.Combine(Bench.Prepare(), "Devices.xml"), "<Devices>\n<Device ID=\"Default\">\n</Device>\n</Devices>");
+        using (var device = new DeviceStandIn())
+        {
+            long elapsed;
+            VitalsBridgeController controller = Bench.StartedController(out elapsed);
+            try
+            {
+                Assert.Equal(3, controller.getAllNewLogData(DeviceType.VitalsBridge).Count(l => l.Contains("Cannot configure")));
+                Assert.True(Bench.WaitFor(() => device.Received.Contains("[HR]") && device.Received.Contains("[T1]")), device.Received);
+            }
+            finally
+            {
                 controller.StopDevices();
             }
         }
@@ -136,6 +193,19 @@ public class StartedDeviceTests : IDisposable
         controller.updateIBPWaveSamples(samples(0, 2000, 10, 400000), InvasivePressureType.CVP, 0, false);
         flush();
         Assert.Equal(40, lastReceived("[CVP]").Length);
+
+        // A list of only new samples is read from its first one: 200 ms of CO2 give one every 40 ms.
+        controller.updateCO2WaveSamples(samples(0, 0, 10, 100000));
+        controller.updateCO2WaveSamples(samples(10, 200, 10, 100000));
+        flush();
+        Assert.Equal(5, lastReceived("[CO2]").Length);
+
+        // Lists shorter than the 20 ms period add up to it: a PAP sample goes out every fourth 5 ms list.
+        controller.updateIBPWaveSamples(samples(0, 0, 5, 80000), InvasivePressureType.PAP, 0, false);
+        for (int t = 5; t <= 40; t += 5)
+            controller.updateIBPWaveSamples(samples(t, t, 5, 80000), InvasivePressureType.PAP, 0, false);
+        flush();
+        Assert.Single(lastReceived("[PAP]"));
     }
 
     [Fact]
@@ -174,6 +244,22 @@ public class StartedDeviceTests : IDisposable
         // [get_batt]900,1: 900 counts are 14.08 V, 45% between 12.75 V and 15.7 V; 1 is not external power.
         Assert.Equal(0.451, controller.battLvl, 3);
         Assert.False(controller.onPwr);
+
+        // A reply split over two reads is joined (the device's pings may come between, so it is tried a few times).
+        using (var sender = new UdpClient())
+        {
+            for (int tries = 0; tries < 5 && controller.battLvl < 0.8; tries++)
+            {
+                foreach (string part in new[] { "[get_batt]95", "0,1@" })
+                {
+                    sender.Send(Encoding.ASCII.GetBytes(part), part.Length, "127.0.0.1", 14996);
+                    System.Threading.Thread.Sleep(20);
+                    flush();
+                }
+            }
+        }
+        // 950 counts are 15.27 V, 85%.
+        Assert.Equal(0.853, controller.battLvl, 3);
         // Firmware 2.2.17 takes ECG and zeroes pressures by command rather than by flat samples.
         Assert.Equal(ECGCompatiblityState.Compatible, controller.ecgCompatibility);
         controller.sendIBPWaveZero(true, InvasivePressureType.ABP);
