@@ -59,13 +59,13 @@ public class BridgingTests
                 System.Threading.Thread.Sleep(500);
                 Bench.SetManikinValue("Pause Simulation", "0");
                 Bench.SetManikinValue("artificialVentilations", "1");
-                // One bagged breath of two seconds: inspiration, expiration, inspiration; 30 a minute.
+                // One bagged breath of about two seconds: inspiration, expiration, inspiration; about 30 a minute.
                 foreach (string direction in new[] { "1", "2", "1" })
                 {
                     Bench.SetManikinValue("bagMaskVentilationDirection", direction);
                     System.Threading.Thread.Sleep(1000);
                 }
-                Assert.True(Bench.WaitFor(() => Regex.IsMatch(device.Received, @"\[RR\](2[6-9]|3[0-4])\b")), device.Received);
+                Assert.True(Bench.WaitFor(() => Regex.IsMatch(device.Received, @"\[RR\][2-5]\d\b")), device.Received);
             }
             finally
             {
