@@ -269,18 +269,17 @@ namespace SimMan3GVitalsBridge
                 }
 
                 // before adding to resulting list, check to see if it's already in there! (by name)
-                bool newVbResponse = false;
+                bool alreadyListed = false;
                 foreach (VitalsBridgeConnectionInfo vbci in respondingVBList)
                 {
-                    // Entries are treated as duplicates when their string forms match; the flag is
-                    // true when a match is found.
+                    // Entries are treated as duplicates when their string forms match.
                     if (vbci.ToString().Equals(newConnInfo.ToString()))
                     {
-                        newVbResponse = true;
+                        alreadyListed = true;
                         break;
                     }
                 }
-                if (!newVbResponse)
+                if (!alreadyListed)
                     respondingVBList.Insert(0, newConnInfo);
 
                 // Returns true for any recognised reply, even a duplicate, so the list-changed

@@ -80,7 +80,7 @@ namespace SimMan3GVitalsBridge.Common
 
         private bool EventFinished(AutoResetEvent eventToCheck)
         {
-            return eventToCheck.WaitOne(timeOutMillis) ? true : false;
+            return eventToCheck.WaitOne(timeOutMillis);
         }
 
         public void Connect(IPEndPoint remoteEP)

@@ -23,7 +23,7 @@ namespace VitalsBridgeNetworkConfig
         private ListBox vitalsBridgeLB;
         private Label label1;
         private Button helpBtn;
-        private Timer timer1;
+        private Timer searchStartTimer;
         
         /// <summary>
         /// Creates an instance of the LoginForm class.  A user selects which VitalsBridge servers to connect.
@@ -42,7 +42,7 @@ namespace VitalsBridgeNetworkConfig
             InitializeComponent();
             // Starting the search on the first timer tick means it begins once the message loop is
             // running the form, not in the constructor.
-            timer1.Start();
+            searchStartTimer.Start();
         }
 
         protected override void OnLoad(EventArgs e)
@@ -121,7 +121,7 @@ namespace VitalsBridgeNetworkConfig
 
                 vitalsBridgeConnCont.connect(vitalsBridgeLB.SelectedItem as string);
 
-                VitalsBridgeConnectionInfo vbInfo = vitalsBridgeConnCont.connection.serverInfo as VitalsBridgeConnectionInfo;
+                VitalsBridgeConnectionInfo vbInfo = vitalsBridgeConnCont.connection.serverInfo;
                 if (vbInfo == null)
                 {
                     Console.WriteLine("vb Srver Info is null!!!");
@@ -158,7 +158,7 @@ namespace VitalsBridgeNetworkConfig
             vitalsBridgeConnCont.searchForServers(false);	// Makes sure the server broadcast is stopped if for any reason it is still running.
         }
 
-        private void button1_Click(object sender, EventArgs e)
+        private void helpBtn_Click(object sender, EventArgs e)
         {
             MessageBox.Show("Before running this program, ensure the following:\r\n" +
                 "  1. Ethernet cable is connected between VitalsBridge and Manikin\r\n" +
@@ -176,7 +176,7 @@ namespace VitalsBridgeNetworkConfig
                 MessageBoxButtons.OK, MessageBoxIcon.Question);
         }
 
-        private void timer1_Tick(object sender, EventArgs e)
+        private void searchStartTimer_Tick(object sender, EventArgs e)
         {
             // The flag together with Stop means the search is started only once per form, on the
             // first tick.
@@ -184,7 +184,7 @@ namespace VitalsBridgeNetworkConfig
             {
                 searching = true;
                 vitalsBridgeConnCont.searchForServers(true);
-                timer1.Stop();
+                searchStartTimer.Stop();
             }
         }
 
@@ -205,7 +205,7 @@ namespace VitalsBridgeNetworkConfig
             this.vitalsBridgeLB = new ListBox();
             this.label1 = new Label();
             this.helpBtn = new Button();
-            this.timer1 = new Timer(this.components);
+            this.searchStartTimer = new Timer(this.components);
             this.SuspendLayout();
             // 
             // connectButton
@@ -267,11 +267,11 @@ namespace VitalsBridgeNetworkConfig
             this.helpBtn.TabIndex = 9;
             this.helpBtn.Text = "?";
             this.helpBtn.UseVisualStyleBackColor = true;
-            this.helpBtn.Click += new EventHandler(this.button1_Click);
+            this.helpBtn.Click += new EventHandler(this.helpBtn_Click);
             // 
-            // timer1
+            // searchStartTimer
             // 
-            this.timer1.Tick += new EventHandler(this.timer1_Tick);
+            this.searchStartTimer.Tick += new EventHandler(this.searchStartTimer_Tick);
             // 
             // LoginForm
             // 
