@@ -15,7 +15,7 @@ Partial Public Class EncriptX
 
 #End Region
 
-    Private Sub UserControl1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub EncriptX_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
     End Sub
 
@@ -26,12 +26,10 @@ Partial Public Class EncriptX
         Dim tempchr1, tempchrs As String
         Dim e As String
         Dim temp As String
-        Dim j As Long
         Dim k As Long
         Dim m As Long
         Dim maxasci As Integer = 255
         Dim temppasswordasc As Long
-        Dim temppasword As Long
         Dim numran As Single
         Dim maxran As Integer = 200
         Dim ctr As Long
@@ -39,7 +37,6 @@ Partial Public Class EncriptX
         validpassword = False
         tempchrs = ""
         For k = 1 To Len(Password)
-            tempchr1 = ""
             tempchr1 = Mid$(Password, k, 1)
             asci = asci + Asc(tempchr1)
         Next k

@@ -54,12 +54,12 @@ Partial Public Class FFTX
         Dim wtemp, wr, wpr, wpi, wi, theta As Double
         Dim wrs, wis As Double
         Dim i1, i2, i3, i4 As Long
-        Dim c1, c1r, c1i As Double
-        Dim c2, c2r, c2i As Double
+        Dim c1 As Double
+        Dim c2 As Double
         Dim h1r, h1i, h2r, h2i As Double
         Dim i As Long
         Dim n As Long
-        Dim nh, k, nk, np1 As Long
+        Dim np1 As Long
         c1 = 0.5
         If isign <> 0 Then
             globalisign = isign
@@ -282,7 +282,6 @@ errorhandler:
         Dim isign As Long
         Dim dummy As Long
         Dim Data(number_of_data * 2) As Double
-        Dim comp(number_of_data * 2) As Double
         For i = 0 To number_of_data - 1
             Data(i * 2) = Datareal(i)
             Data(i * 2 + 1) = Dataimaginary(i)
@@ -306,11 +305,10 @@ errorhandler:
         'data must be a complex array with length =2*number_of_data(i.e the array data (# of elements=2*# of vectors) where number_of_data is the length) Example if 2
         'egvectors are passed for FFt, data is defined as data(0 to 7)
         'first two elemnts form the first vector and so on. the imaginary part of the nyquit frequency is at data(1)
-        Dim i, j, i2 As Long
+        Dim i As Long
         Dim isign As Long
         Dim dummy As Long
 
-        Dim comp(0 To CInt(2 * number_of_data + 10)) As Double
         Dim Data(0 To CInt(2 * number_of_data + 10)) As Double
         On Error GoTo errorhandler
         registerok = registercheck(Me.DesignMode, dummy)
@@ -318,9 +316,8 @@ errorhandler:
 
         CFFT = -1 'default return
         For i = 0 To number_of_data - 1
-            i2 = i
-            Data(i * 2) = Datareal(i2)
-            Data(i * 2 + 1) = Dataimaginary(i2)
+            Data(i * 2) = Datareal(i)
+            Data(i * 2 + 1) = Dataimaginary(i)
             ' window the data
             If Window_Welch = True Then
                 Data(i * 2) = Data(i * 2) * (1.0 - ((i - (0.5 * (number_of_data - 1))) / (0.5 * (number_of_data - 1))) ^ 2)
@@ -331,9 +328,8 @@ errorhandler:
         isign = 2
         dummy = rfft(Data, number_of_data * 2, isign)
         For i = 0 To number_of_data - 1
-            i2 = i
-            Datareal(i2) = Data(i * 2)
-            Dataimaginary(i2) = Data(i * 2 + 1)
+            Datareal(i) = Data(i * 2)
+            Dataimaginary(i) = Data(i * 2 + 1)
         Next i
         CFFT = dummy
 
@@ -346,23 +342,20 @@ errorhandler:
         'data must be a complex array with length =2*number_of_data(i.e the array data (# of elements=2*# of vectors) where number_of_data is the length) Example if 2
         'egvectors are passed for ICFFt, data is defined as data(0 to 7)
         'first two elemets form the first vector and so on. the imaginary part of the nyquit at data(1)
-        Dim i, j, i2 As Long
+        Dim i As Long
         Dim isign As Long
         Dim dummy As Long
-        Dim comp(0 To CInt(2 * number_of_data + 10)) As Double
         Dim Data(0 To CInt(2 * number_of_data + 10)) As Double
         For i = 0 To number_of_data - 1
-            i2 = i
-            Data(i * 2) = Datareal(i2)
-            Data(i * 2 + 1) = Dataimaginary(i2)
+            Data(i * 2) = Datareal(i)
+            Data(i * 2 + 1) = Dataimaginary(i)
         Next i
         isign = setisign2(-2)
         isign = -2
         dummy = rfft(Data, number_of_data * 2, isign)
         For i = 0 To number_of_data - 1
-            i2 = i
-            Datareal(i2) = Data(i * 2) / number_of_data
-            Dataimaginary(i2) = Data(i * 2 + 1) / number_of_data
+            Datareal(i) = Data(i * 2) / number_of_data
+            Dataimaginary(i) = Data(i * 2 + 1) / number_of_data
         Next i
         ICFFT = dummy
 
@@ -372,23 +365,20 @@ errorhandler:
         'data must be a complex array with length =2*number_of_data(i.e the array data (# of elements=2*# of vectors) where number_of_data is the length) Example if 2
         'egvectors are passed for ICFFt, data is defined as data(0 to 7)
         'first two elemets form the first vector and so on. the imaginary part of the nyquit at data(1)
-        Dim i, j, i2 As Long
+        Dim i As Long
         Dim isign As Long
         Dim dummy As Long
         Dim Data(number_of_data * 2) As Double
-        Dim comp(number_of_data * 2) As Double
         For i = 0 To number_of_data - 1
-            i2 = i
-            Data(i * 2) = Datareal(i2)
-            Data(i * 2 + 1) = Dataimaginary(i2)
+            Data(i * 2) = Datareal(i)
+            Data(i * 2 + 1) = Dataimaginary(i)
         Next i
         isign = setisign2(-2)
         isign = -2
         dummy = rfft(Data, number_of_data * 2, isign)
         For i = 0 To number_of_data - 1
-            i2 = i
-            Datareal(i2) = Data(i * 2) / number_of_data
-            Dataimaginary(i2) = Data(i * 2 + 1) / number_of_data
+            Datareal(i) = Data(i * 2) / number_of_data
+            Dataimaginary(i) = Data(i * 2 + 1) / number_of_data
         Next i
         ICFFT2 = dummy
 

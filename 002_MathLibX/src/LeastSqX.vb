@@ -322,7 +322,7 @@ fitdataerror:
     ''''''''''''''''''''''''''''''''''''''''''''''''
     Private Function Add_Matrix(ByRef x As Double(,), ByRef y As Double(,), ByRef Z As Double(,), ByVal M As Long, ByVal n As Long, ByVal transposex As Boolean, ByVal transposey As Boolean) As Long
         ' this routine adds x(m by n),y(m by n) Z(m by n)
-        Dim i, j, k As Long
+        Dim i, j As Long
         ' Z = op(x) + op(y), M by n. A True flag reads that operand with its indices swapped.
         For i = 0 To M - 1
             For j = 0 To n - 1

@@ -1,6 +1,5 @@
 Option Strict Off
 Option Explicit On
-Imports VB = Microsoft.VisualBasic
 
 Partial Public Class SortX
     Inherits System.Windows.Forms.UserControl
@@ -26,7 +25,7 @@ Partial Public Class SortX
     ''' </summary>
     Private Function ColumnSort_Double2(ByRef Data(,) As Double, numrows As Long, numcol As Long, SortCol As Long) As Long
         ' sort rows of data on column given by *SortCol
-        On Error GoTo Err_Renamed
+        On Error GoTo errorhandler
 
         Dim i As Long
         Dim col As Long
@@ -85,7 +84,7 @@ Partial Public Class SortX
         Exit Function
 
         'Check for Errors.
-Err_Renamed:
+errorhandler:
         ' Reached through On Error from any step above. The local copies are discarded.
         ColumnSort_Double2 = -1
     End Function
@@ -95,7 +94,7 @@ Err_Renamed:
     ''' </summary>
     Public Function ColumnSort_Double(ByRef Data(,) As Double, numrows As Long, numcol As Long, SortCol As Long) As Long
         ' sort rows of data on column given by *SortCol
-        On Error GoTo Err_Renamed
+        On Error GoTo errorhandler
 
         Dim i As Long
         Dim col As Long
@@ -137,7 +136,7 @@ Err_Renamed:
         Exit Function
 
         'Check for Errors.
-Err_Renamed:
+errorhandler:
         ColumnSort_Double = -1
     End Function
 
@@ -146,7 +145,7 @@ Err_Renamed:
     ''' </summary>
     Private Function ColumnSort_Single2(ByRef Data(,) As Single, numrows As Long, numcol As Long, SortCol As Long) As Long
         ' sort rows of data on column given by *SortCol
-        On Error GoTo Err_Renamed
+        On Error GoTo errorhandler
 
         Dim i As Long
         Dim col As Long
@@ -192,7 +191,7 @@ Err_Renamed:
         Exit Function
 
         'Check for Errors.
-Err_Renamed:
+errorhandler:
         ColumnSort_Single2 = -1
     End Function
 
@@ -201,7 +200,7 @@ Err_Renamed:
     ''' </summary>
     Private Function ColumnSort_Long2(ByRef Data(,) As Long, numrows As Long, numcol As Long, SortCol As Long) As Long
 
-        On Error GoTo Err_Renamed
+        On Error GoTo errorhandler
 
         Dim i As Long
         Dim col As Long
@@ -248,7 +247,7 @@ Err_Renamed:
         Exit Function
 
         'Check for Errors.
-Err_Renamed:
+errorhandler:
         ColumnSort_Long2 = -1
     End Function
     ''' <summary>
@@ -256,7 +255,7 @@ Err_Renamed:
     ''' </summary>
     Private Function ColumnSort_Integer2(ByRef Data(,) As Integer, numrows As Long, numcol As Long, SortCol As Long) As Long
         ' sort rows of data on column given by *SortCol
-        On Error GoTo Err_Renamed
+        On Error GoTo errorhandler
 
         Dim i As Long
         Dim col As Long
@@ -304,7 +303,7 @@ Err_Renamed:
         Exit Function
 
         'Check for Errors.
-Err_Renamed:
+errorhandler:
         ColumnSort_Integer2 = -1
     End Function
 
@@ -313,7 +312,7 @@ Err_Renamed:
     ''' declared, so the 1 or -1 comes back as Object.
     ''' </summary>
     Private Function VectorSort_Double2(ByRef Data As Double(), num As Long)
-        On Error GoTo Err_Renamed
+        On Error GoTo errorhandler
         Dim i As Integer
         Dim Indx() As Long
         Dim Temp() As Double
@@ -349,7 +348,7 @@ Err_Renamed:
         Exit Function
 
         'Check For Errors.
-Err_Renamed:
+errorhandler:
         VectorSort_Double2 = -1
     End Function
 
@@ -399,7 +398,7 @@ Err_Renamed:
         ReDim Temp(num)
         ' This handler covers only the copy, sort and write-back. Errors raised while sizing the
         ' arrays above it are not caught.
-        On Error GoTo Err_Renamed
+        On Error GoTo errorhandler
 
 
         For i = 0 To num - 1
@@ -421,7 +420,7 @@ Err_Renamed:
         Exit Function
 
         'Check For Errors.
-Err_Renamed:
+errorhandler:
         VectorSort_Single = -1
     End Function
 
@@ -429,7 +428,7 @@ Err_Renamed:
     ''' Same steps as VectorSort_Double2, with Long data.
     ''' </summary>
     Private Function VectorSort_Long2(ByRef Data() As Long, ByVal num As Long)
-        On Error GoTo Err_Renamed
+        On Error GoTo errorhandler
         Dim i As Integer
         Dim Indx() As Long
         Dim Temp() As Long
@@ -459,7 +458,7 @@ Err_Renamed:
         Exit Function
 
         'Check For Errors.
-Err_Renamed:
+errorhandler:
         VectorSort_Long2 = -1
     End Function
 
@@ -474,7 +473,7 @@ Err_Renamed:
         ReDim Indx(num)
         ReDim Temp(num)
 
-        On Error GoTo Err_Renamed
+        On Error GoTo errorhandler
 
         For i = 0 To num - 1
             Temp(i + 1) = Data(i)
@@ -496,7 +495,7 @@ Err_Renamed:
         Exit Function
 
         'Check For Errors.
-Err_Renamed:
+errorhandler:
         VectorSort_Long = -1
     End Function
 
@@ -504,7 +503,7 @@ Err_Renamed:
     ''' Same steps as VectorSort_Double2, with Integer data.
     ''' </summary>
     Private Function VectorSort_Integer2(ByRef Data() As Integer, ByVal num As Long)
-        On Error GoTo Err_Renamed
+        On Error GoTo errorhandler
         Dim i As Integer
         Dim Indx() As Long
         Dim Temp() As Integer
@@ -534,7 +533,7 @@ Err_Renamed:
         Exit Function
 
         'Check For Errors.
-Err_Renamed:
+errorhandler:
         VectorSort_Integer2 = -1
     End Function
 
@@ -561,7 +560,7 @@ Err_Renamed:
         Dim istack() As Long
         Dim nsmall As Long
         Dim r As Long
-        Dim Mid_Renamed As Long
+        Dim middle As Long
         n_stack = 50
         Dim ID As Long
         ReDim istack(n_stack)
@@ -605,8 +604,8 @@ Err_Renamed:
                 l = istack(iq)
                 iq = iq - 1
             Else
-                Mid_Renamed = Int((l + r) / 2)
-                Call swap(indx(Mid_Renamed), indx(l + 1))
+                middle = Int((l + r) / 2)
+                Call swap(indx(middle), indx(l + 1))
                 If (arr(indx(l + 1)) > arr(indx(r))) Then
                     Call swap(indx(l + 1), indx(r))
                 End If
@@ -667,7 +666,7 @@ Err_Renamed:
         Dim istack() As Long
         Dim nsmall As Long
         Dim r As Long
-        Dim Mid_Renamed As Long
+        Dim middle As Long
         n_stack = 50
         Dim ID As Long
         ReDim istack(n_stack)
@@ -705,8 +704,8 @@ Err_Renamed:
                 l = istack(iq)
                 iq = iq - 1
             Else
-                Mid_Renamed = Int((l + r) / 2)
-                Call swap(indx(Mid_Renamed), indx(l + 1))
+                middle = Int((l + r) / 2)
+                Call swap(indx(middle), indx(l + 1))
                 If (arr(indx(l + 1)) > arr(indx(r))) Then
                     Call swap(indx(l + 1), indx(r))
                 End If
@@ -767,7 +766,7 @@ Err_Renamed:
         Dim istack() As Long
         Dim nsmall As Long
         Dim r As Long
-        Dim Mid_Renamed As Long
+        Dim middle As Long
         n_stack = 50
         Dim ID As Long
         ReDim istack(n_stack)
@@ -805,8 +804,8 @@ Err_Renamed:
                 l = istack(iq)
                 iq = iq - 1
             Else
-                Mid_Renamed = Int((l + r) / 2)
-                Call swap(indx(Mid_Renamed), indx(l + 1))
+                middle = Int((l + r) / 2)
+                Call swap(indx(middle), indx(l + 1))
                 If (arr(indx(l + 1)) > arr(indx(r))) Then
                     Call swap(indx(l + 1), indx(r))
                 End If
@@ -867,7 +866,7 @@ Err_Renamed:
         Dim istack() As Long
         Dim nsmall As Long
         Dim r As Long
-        Dim Mid_Renamed As Long
+        Dim middle As Long
         n_stack = 50
         Dim ID As Long
         ReDim istack(n_stack)
@@ -905,8 +904,8 @@ Err_Renamed:
                 l = istack(iq)
                 iq = iq - 1
             Else
-                Mid_Renamed = Int((l + r) / 2)
-                Call swap(indx(Mid_Renamed), indx(l + 1))
+                middle = Int((l + r) / 2)
+                Call swap(indx(middle), indx(l + 1))
                 If (arr(indx(l + 1)) > arr(indx(r))) Then
                     Call swap(indx(l + 1), indx(r))
                 End If
