@@ -32,14 +32,10 @@ namespace InstallHelperForVitalsBridge
         {
             try
             {
-                // Create the FwPolicy2 object. 
-                Type tNetFwPolicy2 = Type.GetTypeFromProgID("HNetCfg.FwPolicy2");
-                INetFwPolicy2 fwPolicy2 = (INetFwPolicy2)Activator.CreateInstance(tNetFwPolicy2);
-
                 // Create a Rule Object. 
                 Type classType = Type.GetTypeFromProgID("HNetCfg.FWRule");
                 // INetFwRule2 is accepted by Rules.Add because it derives from INetFwRule.
-                NetFwTypeLib.INetFwRule2 rule = (NetFwTypeLib.INetFwRule2)Activator.CreateInstance(classType);
+                INetFwRule2 rule = (INetFwRule2)Activator.CreateInstance(classType);
                 rule.Name = ruleName;
                 rule.Action = NET_FW_ACTION_.NET_FW_ACTION_ALLOW;
                 // Protocol takes the IANA protocol number, and 17 is UDP.
@@ -88,7 +84,7 @@ namespace InstallHelperForVitalsBridge
         /// Errors are swallowed, so uninstall goes on even if the rule was already deleted or the
         /// firewall cannot be reached.
         /// </summary>
-        protected override void OnBeforeUninstall(System.Collections.IDictionary savedState)
+        protected override void OnBeforeUninstall(IDictionary savedState)
         {
             try
             {

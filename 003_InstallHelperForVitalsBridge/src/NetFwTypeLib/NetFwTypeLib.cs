@@ -15,7 +15,6 @@ namespace NetFwTypeLib
     public interface INetFwPolicy2
     {
         [DispId(7)]
-        [return: MarshalAs(UnmanagedType.Interface)]
         INetFwRules Rules { [DispId(7)] [return: MarshalAs(UnmanagedType.Interface)] get; }
     }
 
@@ -30,14 +29,12 @@ namespace NetFwTypeLib
     public interface INetFwRule2 : INetFwRule
     {
         [DispId(1)]
-        [return: MarshalAs(UnmanagedType.BStr)]
         string Name { [DispId(1)] [return: MarshalAs(UnmanagedType.BStr)] get; [DispId(1)] [param: In] [param: MarshalAs(UnmanagedType.BStr)] set; }
 
         [DispId(5)]
         int Protocol { [DispId(5)] get; [DispId(5)] [param: In] set; }
 
         [DispId(6)]
-        [return: MarshalAs(UnmanagedType.BStr)]
         string LocalPorts { [DispId(6)] [return: MarshalAs(UnmanagedType.BStr)] get; [DispId(6)] [param: In] [param: MarshalAs(UnmanagedType.BStr)] set; }
 
         [DispId(14)]
