@@ -23,7 +23,7 @@ namespace SimMan3GVitalsBridge
             var val = 0.0;
             for (var ii = 0; ii < coeffCpy.Length; ++ii)
             {
-                val += (coeffCpy[ii] * Math.Pow(x, (double)ii));
+                val += (coeffCpy[ii] * Math.Pow(x, ii));
             }
             return val;
         }

@@ -20,7 +20,7 @@ namespace SimMan3GVitalsBridge
         private Button closeButton;
         private ListBox manikinLB;
         private ListBox vitalsBridgeLB;
-        private Timer timer1;
+        private Timer searchStartTimer;
 
         public LoginForm(ref ManikinConnectionController manikinConnCont, ref VBConnectionController vitalsBridgeConnCont)
         {
@@ -33,7 +33,7 @@ namespace SimMan3GVitalsBridge
             vitalsBridgeConnCont.connection.serverListUpdatedEvent += serverListEventHandler;
             InitializeComponent();
             // The searches start on the first tick, once the form is running.
-            timer1.Start();
+            searchStartTimer.Start();
         }
 
         /// <summary>
@@ -119,12 +119,12 @@ namespace SimMan3GVitalsBridge
             stopSearches();
         }
 
-        private void timer1_Tick(object sender, EventArgs e)
+        private void searchStartTimer_Tick(object sender, EventArgs e)
         {
             if (!searching)
             {
                 searching = true;
-                timer1.Stop();
+                searchStartTimer.Stop();
                 manikinConnCont.searchForServers(true);
                 vitalsBridgeConnCont.searchForServers(true);
             }
@@ -137,7 +137,7 @@ namespace SimMan3GVitalsBridge
 
         private void InitializeComponent()
         {
-            this.timer1 = new Timer();
+            this.searchStartTimer = new Timer();
             this.manikinLB = listBox(18);
             this.vitalsBridgeLB = listBox(322);
             this.connectButton = new Button { Text = "&Connect", Location = new Point(18, 215), Size = new Size(112, 30) };
@@ -145,7 +145,7 @@ namespace SimMan3GVitalsBridge
 
             this.connectButton.Click += new EventHandler(this.connectButton_Click);
             this.closeButton.Click += new EventHandler(this.closeButton_Click);
-            this.timer1.Tick += new EventHandler(this.timer1_Tick);
+            this.searchStartTimer.Tick += new EventHandler(this.searchStartTimer_Tick);
             this.FormClosing += new FormClosingEventHandler(this.LoginForm_FormClosing);
 
             this.Controls.AddRange(new Control[] {

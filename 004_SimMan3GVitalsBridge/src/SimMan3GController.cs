@@ -492,9 +492,9 @@ namespace SimMan3GVitalsBridge {
                     // appended to the file.
                     for (int i = 210; i > 0; i = i - 10) {
                         KeyValuePair<int, int> pair = values[values.Count - i];
-                        double rawValue = (double)pair.Value;
+                        double rawValue = pair.Value;
                         double offsetCal = 0.0;
-                        int calVal = (int)Math.Round((0.00017803410230692076 * rawValue + offsetCal));
+                        int calVal = (int)Math.Round((VitalsBridgeController.Co2_Scale * rawValue + offsetCal));
                         if (calVal < 0) {
                             calVal = 0;
                         }

@@ -77,7 +77,6 @@ namespace SimMan3GVitalsBridge
         private int ratioToTrackBarVal(double ratio)
         {
             double maxRatio = Convert.ToDouble(MIN_RATIO), minRatio = Convert.ToDouble(MAX_RATIO), trackBarVal;
-            ratio = Convert.ToDouble(ratio);
             // Inverse of trackBarValToRatio: ratio 8 gives 100 * 242 / 249 = 97.2, rounded to 97,
             // so the default round-trips.
             trackBarVal = ((100 * (maxRatio - ratio)) / (maxRatio - minRatio));

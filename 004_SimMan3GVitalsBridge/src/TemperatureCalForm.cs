@@ -51,8 +51,8 @@ namespace SimMan3GVitalsBridge
         private double trackBarValToTemperature()
         {
             // temp range is from 16 to 55 deg. C
-            double temperature = ((calTrackBarValue) * (55.0 - 16.0) /
-                Convert.ToDouble(calTrackBar.Maximum - calTrackBar.Minimum)) + 16.0;
+            double temperature = ((calTrackBarValue) * (MAX_TEMP - MIN_TEMP) /
+                Convert.ToDouble(calTrackBar.Maximum - calTrackBar.Minimum)) + MIN_TEMP;
             Console.WriteLine("trackBar to Temp: " + temperature.ToString("0.0"));
             if (temperature > MAX_TEMP)
             {
@@ -69,7 +69,7 @@ namespace SimMan3GVitalsBridge
         {
             // Inverse of trackBarValToTemperature, rounded to the nearest step: 37.0 deg. C gives
             // 250 * 21 / 39 = 134.6, so 135.
-            int trackBarValue = Convert.ToInt32(Convert.ToDouble(calTrackBar.Maximum - calTrackBar.Minimum) * (temperature - 16.0) / (55.0 - 16.0));
+            int trackBarValue = Convert.ToInt32(Convert.ToDouble(calTrackBar.Maximum - calTrackBar.Minimum) * (temperature - MIN_TEMP) / (MAX_TEMP - MIN_TEMP));
             Console.WriteLine("temp to trackbar: " + trackBarValue);
             if (trackBarValue > calTrackBar.Maximum)
             {

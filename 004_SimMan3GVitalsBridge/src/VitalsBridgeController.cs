@@ -125,7 +125,7 @@ namespace SimMan3GVitalsBridge
         /// </summary>
         /// <param name="deviceType">Specific device type to search for.</param>
         /// <exception cref="SimMan3GVitalsBridgeDeviceException">If a device type is not found or cannot be initialized throw exception</exception>
-        public void IntializeDevice(DeviceType deviceType)
+        public void InitializeDevice(DeviceType deviceType)
         {
             Device device;
             if (deviceMap.TryGetValue(deviceType, out device))
@@ -1593,7 +1593,7 @@ namespace SimMan3GVitalsBridge
         private const int MaxSamplesToTransfer = 40;
         private const int BatteryRequestPeriod = 10; // Request battery info from DGG every 10 seconds to adjust
         private const int LogIntervalSeconds = 150; // Every 2.5 minutes, log spO2 LED levels of the DGG
-        private const double Co2_Scale = 0.00017803410230692076; // mmHg
+        internal const double Co2_Scale = 0.00017803410230692076; // mmHg
 
         /// <summary>
         /// This is set by debugOutgoingWaveforms and gates all the per-sample debug strings.
