@@ -20,10 +20,10 @@ namespace NetParamLibCS
             : base(aVariantData, aSetParamCall)
         {
 
-            bool dummy = true;//This stream is ready for deserialization immediatly
+            bool unpackEverything = true;//This stream is ready for deserialization immediatly
             // The value bytes from the description are read as a full set, so a trigger flag in
             // them fires listeners during construction.
-            this.DeserializeData(new MemoryStream(mVariantData.GetValueBytes()), ref dummy);
+            this.DeserializeData(new MemoryStream(mVariantData.GetValueBytes()), ref unpackEverything);
         }
 
         /// <summary>
@@ -35,8 +35,8 @@ namespace NetParamLibCS
         {
             if (deserialize)
             {
-                bool dummy = true;//This stream is ready for deserialization immediatly
-                this.DeserializeData(new MemoryStream(mVariantData.GetValueBytes()), ref dummy);
+                bool unpackEverything = true;//This stream is ready for deserialization immediatly
+                this.DeserializeData(new MemoryStream(mVariantData.GetValueBytes()), ref unpackEverything);
             }
         }
 

@@ -22,8 +22,8 @@ namespace NetParamLibCS
             : base(aVariantData, aSetParamCall, false)
         {
 
-            bool dummy = true;//This stream is ready for deserialization immediatly
-            this.DeserializeData(new MemoryStream(mVariantData.GetValueBytes()), ref dummy);
+            bool unpackEverything = true;//This stream is ready for deserialization immediatly
+            this.DeserializeData(new MemoryStream(mVariantData.GetValueBytes()), ref unpackEverything);
         }
 
 

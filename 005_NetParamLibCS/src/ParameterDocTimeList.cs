@@ -33,8 +33,8 @@ namespace NetParamLibCS
 		{
             this.SetupReflectionType();
 			this.ResolveTag();
-			bool dummy = true;//This stream is ready for deserialization immediatly
-			this.DeserializeData(new MemoryStream(mVariantData.GetValueBytes()), ref dummy);
+			bool unpackEverything = true;//This stream is ready for deserialization immediatly
+			this.DeserializeData(new MemoryStream(mVariantData.GetValueBytes()), ref unpackEverything);
         }//constructor
 
 
@@ -199,7 +199,7 @@ namespace NetParamLibCS
                 // Escapes are undone in the reverse order from the one used when sending: "\)"
                 // becomes ")" and "\\" becomes "\".
                 String metaChars = newValue.Replace("\\)", ")").Replace("\\\\", @"\");
-                t = (T)ctor.Invoke(new object[] { metaChars.ToString().ToCharArray() });
+                t = (T)ctor.Invoke(new object[] { metaChars.ToCharArray() });
             }
         }
 

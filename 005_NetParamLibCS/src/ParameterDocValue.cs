@@ -35,8 +35,8 @@ namespace NetParamLibCS
             this.ResolveTag();
             // The description's value is read once during construction, so the tag and parse
             // method are set up first.
-            bool dummy = true;//This stream is ready for deserialization immediatly
-            this.DeserializeData(new MemoryStream(mVariantData.GetValueBytes()), ref dummy);
+            bool unpackEverything = true;//This stream is ready for deserialization immediatly
+            this.DeserializeData(new MemoryStream(mVariantData.GetValueBytes()), ref unpackEverything);
         }//constructor
 
         private void SetupReflectionType()
@@ -178,7 +178,7 @@ namespace NetParamLibCS
             {
                 String metaChars = sb.ToString().Replace("\\)", ")").Replace("\\\\", @"\");
                 
-                t = (T)ctor.Invoke(new object[] { metaChars.ToString().ToCharArray() });
+                t = (T)ctor.Invoke(new object[] { metaChars.ToCharArray() });
             }
         }
 

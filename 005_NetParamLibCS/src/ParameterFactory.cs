@@ -51,7 +51,7 @@ namespace NetParamLibCS
         public Parameter createParameter(String aParameterName, string aParameterDescr,
         ParameterType aParameterType, VariantType aVariantType, SetParamCall aSetParamCall)
         {
-            NetRpcLib.VariantData varData = new NetRpcLib.VariantData();
+            VariantData varData = new VariantData();
             // "Local" marks a setting that starts and ends on this machine; the empty value is
             // what its constructor then reads.
             varData.mHostName = "Local";

@@ -21,8 +21,8 @@ namespace NetParamLibCS
         protected ParameterVariable(VariantData aVariantData, SetParamCall aSetParamCall)
             : base(aVariantData, aSetParamCall)
         {
-            bool dummy = true;//This stream is ready for deserialization immediatly
-            this.DeserializeData(new MemoryStream(mVariantData.GetValueBytes()), ref dummy);
+            bool unpackEverything = true;//This stream is ready for deserialization immediatly
+            this.DeserializeData(new MemoryStream(mVariantData.GetValueBytes()), ref unpackEverything);
         }
 
         protected abstract bool GetValueFromStream(MemoryStream data, ref T value);

@@ -15,7 +15,7 @@ namespace NetParamLibCS
     /// </summary>
     public class ParameterVariableEnum : Parameter
     {
-        private event System.ComponentModel.PropertyChangedEventHandler ParameterValueChanged;
+        private event PropertyChangedEventHandler ParameterValueChanged;
 
         private int mEnum;
         private int mEnumToSend;
@@ -25,8 +25,8 @@ namespace NetParamLibCS
             : base(aVariantData, aSetParamCall)
         {
 
-            bool dummy = true;//This stream is ready for deserialization immediatly
-            this.DeserializeData(new MemoryStream(mVariantData.GetValueBytes()), ref dummy);
+            bool unpackEverything = true;//This stream is ready for deserialization immediatly
+            this.DeserializeData(new MemoryStream(mVariantData.GetValueBytes()), ref unpackEverything);
 
         }
 

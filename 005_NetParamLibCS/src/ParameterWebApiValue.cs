@@ -21,8 +21,6 @@ namespace NetParamLibCS
         private T valueToSend;
         private T localValue;
 
-        private bool valueInitialized;
-
         public ParameterWebAPIValue(VariantData aVariantData, SetParamCall aSetParamCall)
             : base(aVariantData, aSetParamCall)
         {
