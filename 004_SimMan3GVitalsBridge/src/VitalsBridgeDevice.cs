@@ -301,9 +301,9 @@ namespace SimMan3GVitalsBridge
                 logIncomingMessage("    " + co2Info.calCoeffs);
                 logIncomingMessage("    from " + deviceConfigURL);
                 logIncomingMessage(co2Info.selectedCal + " CO2 cal data");
-            } catch(Exception spo2ex) {
+            } catch(Exception co2Ex) {
                 logIncomingMessage("Cannot configure " + co2Info?.selectedCal +
-                    " CO2 cal data from Devices.xml: " + spo2ex.Message);
+                    " CO2 cal data from Devices.xml: " + co2Ex.Message);
             }
         }
 
