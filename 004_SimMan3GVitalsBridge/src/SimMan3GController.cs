@@ -387,8 +387,9 @@ namespace SimMan3GVitalsBridge {
          * This function is called every timer->TIMER_INTERVAL
          */
         private void timerIntervalHandler(System.Object sender, EventArgs e) {
-            
-            
+            // A tick that comes while the last one still runs waits for it, so replies are parsed
+            // and commands queued by one tick at a time.
+            lock (this)
                 try {
                     IManikin manikin = manikinConnection.manikin;
                     if (parametersNeedsInitializing) {
